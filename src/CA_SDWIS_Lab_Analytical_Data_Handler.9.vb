@@ -172,6 +172,13 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         End Try
     End Function
 
+    ''' <summary>
+    ''' True when every cell of the row is null or blank.
+    ''' </summary>
+    Private Function IsEmptyrow(ByVal row As DataRow) As Boolean
+        Return row.ItemArray.All(Function(value) String.IsNullOrWhiteSpace(value.ToString))
+    End Function
+
 #End Region
 
     Protected Structure SDWISTestAlternateKey
