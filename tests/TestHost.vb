@@ -9,7 +9,7 @@ Public Module TestHost
         AddTable(package, "dt_action_level_parameter", "action_level_code,param_code,analytic_method,unit,action_level,warning_level",
                  "CA_Analyte_Result_Unit|1005|EPA 200.8|UG/L||",
                  "CA_Analyte_Result_Unit|4006|EPA 908.1|PCI/L||",
-                 "CA_Analyte_Result_Unit|4000|EPA 900.0|PCI/L||",
+                 "CA_Analyte_Result_Unit|4010|EPA 900.0|PCI/L||",
                  "CA_Analyte_Result_Unit|C080|EPA 200.8|UG/L||",
                  "SDWA MCL|7440-38-2||UG/L|10|",
                  "DLR|7440-61-1||PCI/L|1|",
