@@ -1,37 +1,5 @@
 ' Declarations only, so that the build passes; the readers, the database and the submission
 ' server issues make them work.
-Namespace EarthSoft.EDP.IO
-    Public Class ExcelFile
-        Public Shared Function ImportWorkbook(ByVal filename As System.String) As DataSet
-            Throw New NotImplementedException
-        End Function
-        Public Shared Function LoadWorkbook(ByVal filename As System.String, ByVal efd As EddFormatDefinition) As Boolean
-            Throw New NotImplementedException
-        End Function
-    End Class
-    Public Class XmlFile
-        Public Shared Function LoadFile(ByVal filename As System.String, ByVal efd As EddFormatDefinition) As Boolean
-            Throw New NotImplementedException
-        End Function
-    End Class
-    Public Class MdbFile
-        Public Shared Function LoadDatabase(ByVal filename As System.String, ByVal efd As EddFormatDefinition) As Boolean
-            Throw New NotImplementedException
-        End Function
-    End Class
-    Public Class ZipFile
-        Public Shared Function Unzip(ByVal zipFile As ICSharpCode.SharpZipLib.Zip.ZipFile, ByVal entry As ICSharpCode.SharpZipLib.Zip.ZipEntry) As System.String
-            Throw New NotImplementedException
-        End Function
-        Public Shared Sub ProcessNonDataFile(ByVal tables As List(Of EddTable), ByVal entry As ICSharpCode.SharpZipLib.Zip.ZipEntry, ByVal path As System.String)
-            Throw New NotImplementedException
-        End Sub
-        Public Shared Sub UploadFile(ByVal row As DataRow, ByVal column As System.String, ByVal entry As ICSharpCode.SharpZipLib.Zip.ZipEntry, ByVal zipFile As ICSharpCode.SharpZipLib.Zip.ZipFile)
-            Throw New NotImplementedException
-        End Sub
-    End Class
-End Namespace
-
 Namespace EarthSoft.Common.Data
     Public Class SafeSqlString
         Public Sub New(ByVal sql As System.String)

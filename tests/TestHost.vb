@@ -57,8 +57,22 @@ Public Module TestHost
             "Analyte_Code=1005", "Analysis_Method_Code=EPA 200.8", "Analysis_Start_Date=01/11/2024",
             "Analysis_Start_Time=09:00", "Analysis_Complete_Date=01/11/2024", "Analysis_Complete_Time=10:00",
             "Result=5", "Result_Units=UG/L", "Less_Than_Indicator=N", "Reporting_Level=1", "Reporting_Level_Units=UG/L"}
-        values.AddRange(changes)
+        For Each change In changes
+            Dim name = change.Split("="c)(0) & "="
+            Dim index = values.FindIndex(Function(v) v.StartsWith(name))
+            If index >= 0 Then values(index) = change Else values.Add(change)
+        Next
         Return values.ToArray
+    End Function
+
+    ''' <summary>Delimited text of "Column=value" rows: a header line of every column named, then a line a row.</summary>
+    Public Function Delimited(ByVal separator As String, ParamArray rows As String()()) As String
+        Dim names = rows.SelectMany(Function(r) r.Select(Function(c) c.Split("="c)(0))).Distinct.ToList
+        Dim lines As New List(Of String) From {String.Join(separator, names)}
+        For Each cells In rows
+            lines.Add(String.Join(separator, names.Select(Function(n) If(cells.FirstOrDefault(Function(c) c.StartsWith(n & "=")), "=").Split({"="c}, 2)(1))))
+        Next
+        Return String.Join(Environment.NewLine, lines)
     End Function
 
     ''' <summary>Step 4: rows added between InitializeLoad and FinalizeLoad.</summary>
