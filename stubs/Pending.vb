@@ -1,25 +1,5 @@
 ' Declarations only, so that the build passes; the readers, the database and the submission
 ' server issues make them work.
-Namespace EarthSoft.Common.Data
-    Public Class SafeSqlString
-        Public Sub New(ByVal sql As System.String)
-        End Sub
-    End Class
-    Public Class Connection
-        Public Function Fill(ByVal dataSet As DataSet, ByVal tableName As System.String, ByVal sql As SafeSqlString) As Integer
-            Throw New NotImplementedException
-        End Function
-        Public Function ExecuteScalar(ByVal sql As System.String) As Object
-            Throw New NotImplementedException
-        End Function
-        Public Function ReserveIds(ByVal idName As System.String, ByVal facilityId As Integer, ByVal count As Integer) As Integer
-            Throw New NotImplementedException
-        End Function
-        Public Property FacilityId As Integer
-        Public Property User As Object
-    End Class
-End Namespace
-
 Namespace EarthSoft.enterprise.earthsoft.com
     Public Class edpSubmit
         Public Property Credentials As System.Net.ICredentials

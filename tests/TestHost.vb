@@ -13,6 +13,7 @@ Public Module TestHost
                  "CA_Analyte_Result_Unit|C080|EPA 200.8|UG/L||",
                  "SDWA MCL|7440-38-2||UG/L|10|",
                  "DLR|7440-61-1||PCI/L|1|",
+                 "DLR|7440-38-2||UG/L|2|",
                  "CA_Radionuclide_MDA95_Exception|4006|EPA 908.1|||",
                  "CA_Disallow_Less_Than_Indicator_Y|7440-38-2||||")
         AddTable(package, "rt_analyte_var", "cas_rn,cas_rn_var,var_system,chemical_name_var",
