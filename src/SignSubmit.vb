@@ -118,6 +118,7 @@ Public Class SignSubmit
 
             Select Case type
                 Case SignSubmitType.Submit
+                    _Url = txtURL.Text.Trim
                     statusStrip.Panels("progressBar").Visible = True
                     ' The upload runs on the worker, so the Finally below resets the cursor and
                     ' status text right away, not when sending ends.

@@ -1,3 +1,5 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Joins the handler as the host does (DESIGN.md, "How the host runs the handler"), on a small
 ''' reference values set made here.
