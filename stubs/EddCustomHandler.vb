@@ -68,7 +68,9 @@ Namespace EarthSoft.EDP
         Public Overridable Sub Grid_ClickCellButton(ByVal sender As Object, ByVal e As Object, ByVal edp As Object)
         End Sub
 
+        ''' <summary>The host's part: the value picked from the cell's list is committed.</summary>
         Public Overridable Sub Grid_AfterCellListCloseUp(ByVal sender As Object, ByVal e As Object, ByVal edp As Object)
+            sender.EndEdit()
         End Sub
 
         Public Overridable Function RemapCode(ByVal sourceColumn As String, ByVal eddRow As DataRow, ByVal targetColumn As String, ByVal targetRow As DataRow) As String

@@ -120,6 +120,10 @@ Namespace EarthSoft.EDP
             _keyColumns = keyColumns
         End Sub
 
+        Friend Function Values() As String()
+            Return _view.ToTable(True, _view.Sort).AsEnumerable.Select(Function(r) r(0).ToString).ToArray
+        End Function
+
         Public Function FindRows(ByVal value As Object) As DataRowView()
             Return _view.FindRows(value)
         End Function
@@ -140,6 +144,10 @@ Namespace EarthSoft.EDP
         Public Sub Add(ByVal value As Object)
             _values.Add(value.ToString)
         End Sub
+
+        Friend Function Values() As String()
+            Return _values.ToArray
+        End Function
 
         Friend Function Contains(ByVal value As String) As Boolean
             Dim comparison = If(CaseSensitive, StringComparison.Ordinal, StringComparison.OrdinalIgnoreCase)
