@@ -54,6 +54,20 @@ Public Class HostTests
     End Sub
 
     <Fact>
+    Public Sub AValuePickedFromACellsListIsCommittedAndChecked()
+        host.OpenFile(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Chems_Rads.csv"))
+        Dim chems = Grid("Chems_Rads")
+        chems.CurrentCell = chems.Rows(4).Cells("PS_Code")
+        chems.BeginEdit(True)
+        Dim list = CType(chems.EditingControl, ComboBox)
+        list.SelectedItem = "CA0002_001_001"
+        GetType(ComboBox).GetMethod("OnDropDownClosed", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {EventArgs.Empty})
+        Dim rows = host.efd.Tables("Chems_Rads").Rows
+        Assert.Equal("CA0002_001_001", rows(4)("PS_Code"))
+        Assert.Equal("", rows(4).GetColumnError("PS_Code"))
+    End Sub
+
+    <Fact>
     Public Sub TheFileButtonPicksAFile()
         host.OpenFile(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Files.txt"))
         Dim picked = Path.Combine(Path.GetTempPath, Path.GetRandomFileName & ".pdf")
