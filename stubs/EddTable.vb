@@ -36,6 +36,19 @@ Namespace EarthSoft.EDP
             Return row(0).ToString.StartsWith("#")
         End Function
 
+        ''' <summary>
+        ''' A row of the given cells, by column name (ignoring case; unknown names and empty values
+        ''' skipped); a first value that starts with # stays, as a comment row.
+        ''' </summary>
+        Friend Sub AddCells(ByVal cells As IEnumerable(Of KeyValuePair(Of String, String)))
+            Dim values(Columns.Count - 1) As Object
+            For Each cell In cells
+                If Columns.Contains(cell.Key) AndAlso cell.Value.Length > 0 Then values(Columns(cell.Key).Ordinal) = cell.Value
+            Next
+            If cells.Any AndAlso cells.First.Value.StartsWith("#") Then values(0) = cells.First.Value
+            Rows.Add(values)
+        End Sub
+
         Public Sub InitializeLoad()
             _loadStart = Rows.Count
             RaiseEvent BeforeDataLoad(Me)

@@ -42,11 +42,7 @@ Namespace EarthSoft.EDP.IO
                 table.InitializeLoad()
                 For Each source As DataRow In sheet.Rows.Cast(Of DataRow).Skip(1)
                     If source.ItemArray.All(Function(value) value.ToString.Length = 0) Then Continue For
-                    Dim values(table.Columns.Count - 1) As Object
-                    For index As Integer = 0 To names.Count - 1
-                        If table.Columns.Contains(names(index)) AndAlso source(index).ToString.Length > 0 Then values(table.Columns(names(index)).Ordinal) = source(index)
-                    Next
-                    table.Rows.Add(values)
+                    table.AddCells(names.Select(Function(name, index) New KeyValuePair(Of System.String, System.String)(name, source(index).ToString)))
                     loaded = True
                 Next
                 table.FinalizeLoad()
@@ -67,11 +63,7 @@ Namespace EarthSoft.EDP.IO
                 If elements.Count = 0 Then Continue For
                 table.InitializeLoad()
                 For Each element In elements
-                    Dim values(table.Columns.Count - 1) As Object
-                    For Each cell In element.ChildNodes.OfType(Of XmlElement)
-                        If table.Columns.Contains(cell.Name) AndAlso cell.InnerText.Length > 0 Then values(table.Columns(cell.Name).Ordinal) = cell.InnerText
-                    Next
-                    table.Rows.Add(values)
+                    table.AddCells(element.ChildNodes.OfType(Of XmlElement).Select(Function(cell) New KeyValuePair(Of System.String, System.String)(cell.Name, cell.InnerText)))
                     loaded = True
                 Next
                 table.FinalizeLoad()

@@ -29,19 +29,13 @@ Namespace EarthSoft.EDP.IO
         Public Shared Function LoadFile(ByVal reader As StreamReader, ByVal table As EddTable, ByVal separator As Char, ByVal delimiter As Char) As Boolean
             Dim header As System.String = reader.ReadLine
             If header Is Nothing Then Return False
-            Dim ordinals As List(Of Integer) = Fields(header, separator, delimiter).Select(Function(name) If(table.Columns.Contains(name.Trim), table.Columns(name.Trim).Ordinal, -1)).ToList
+            Dim names As List(Of System.String) = Fields(header, separator, delimiter).Select(Function(name) name.Trim).ToList
             Dim count As Integer = 0
             table.InitializeLoad()
             Dim line As System.String = reader.ReadLine
             While line IsNot Nothing
                 If line.Trim.Length > 0 Then
-                    Dim values As List(Of System.String) = Fields(line, separator, delimiter)
-                    Dim row(table.Columns.Count - 1) As Object
-                    For index As Integer = 0 To Math.Min(values.Count, ordinals.Count) - 1
-                        If ordinals(index) >= 0 AndAlso values(index).Length > 0 Then row(ordinals(index)) = values(index)
-                    Next
-                    If values(0).StartsWith("#") Then row(0) = values(0)
-                    table.Rows.Add(row)
+                    table.AddCells(names.Zip(Fields(line, separator, delimiter), Function(name, value) New KeyValuePair(Of System.String, System.String)(name, value)))
                     count += 1
                 End If
                 line = reader.ReadLine

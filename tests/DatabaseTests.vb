@@ -39,34 +39,30 @@ Public Class DatabaseTests
         End Using
     End Sub
 
-    Private Function LoadOne(ParamArray changes As String()) As DataRow
-        Return Load(efd.GetTable("Chems_Rads"), Sample(changes))(0)
-    End Function
-
     <Fact>
     Public Sub AddDataHandlersReadsTheDatabase()
-        Dim unknown = LoadOne("Lab_Sample_ID=A", "PS_Code=CA9999_001_001", "Result_Units=XX")
+        Dim unknown = LoadOne(efd, "Lab_Sample_ID=A", "PS_Code=CA9999_001_001", "Result_Units=XX")
         Assert.True(HasError(handler, unknown, "PS_Code", EddErrors.ERR_20))
         Assert.True(HasError(handler, unknown, "PS_Code", EddErrors.NotInEnumeration))
         Assert.True(HasError(handler, unknown, "Result_Units", EddErrors.NotInEnumeration))
-        Assert.True(HasError(handler, LoadOne("Lab_Sample_ID=B", "Analyte_Code=C080"), "Analyte_Code", EddErrors.ERR_42))
-        Assert.False(HasError(handler, LoadOne("Lab_Sample_ID=C", "Analyte_Code=C080", "PS_Code=CA0002_001_001"), "Analyte_Code", EddErrors.ERR_42))
-        Assert.True(HasError(handler, LoadOne("Lab_Sample_ID=D", "PS_Code=CA0003_001_001"), "PS_Code", EddErrors.ERR_43))
-        Dim other = LoadOne("Lab_Sample_ID=E", "Lab_ELAP_CertID=5678", "Analyte_Code=9999")
+        Assert.True(HasError(handler, LoadOne(efd, "Lab_Sample_ID=B", "Analyte_Code=C080"), "Analyte_Code", EddErrors.ERR_42))
+        Assert.False(HasError(handler, LoadOne(efd, "Lab_Sample_ID=C", "Analyte_Code=C080", "PS_Code=CA0002_001_001"), "Analyte_Code", EddErrors.ERR_42))
+        Assert.True(HasError(handler, LoadOne(efd, "Lab_Sample_ID=D", "PS_Code=CA0003_001_001"), "PS_Code", EddErrors.ERR_43))
+        Dim other = LoadOne(efd, "Lab_Sample_ID=E", "Lab_ELAP_CertID=5678", "Analyte_Code=9999")
         Assert.True(HasError(handler, other, "Lab_ELAP_CertID", EddErrors.ERR_39))
         Assert.False(HasError(handler, other, "Lab_ELAP_CertID", EddErrors.ERR_37))
         Assert.True(HasError(handler, other, "Analyte_Code", EddErrors.NotInLookup))
-        Dim good = LoadOne("Lab_Sample_ID=F")
+        Dim good = LoadOne(efd, "Lab_Sample_ID=F")
         Assert.False(good.HasErrors, String.Join("; ", good.GetColumnsInError.Select(Function(c) c.ColumnName & ": " & good.GetColumnError(c))))
     End Sub
 
     <Fact>
     Public Sub FacilityIds()
-        Dim row = LoadOne()
+        Dim row = LoadOne(efd)
         Assert.Equal(7L, handler.GetFacilityId(row))
         Execute("delete from dt_facility")
         Assert.Equal(7L, handler.GetFacilityId(row))
-        Assert.Equal(DBNull.Value, handler.GetFacilityId(LoadOne("Lab_Sample_ID=B", "PS_Code=CA0002_001_001")))
+        Assert.Equal(DBNull.Value, handler.GetFacilityId(LoadOne(efd, "Lab_Sample_ID=B", "PS_Code=CA0002_001_001")))
         Dim fileRow = Load(efd.GetTable("Files"), {"Water_System=CA0001", "PS_Code=CA0001_001_001"})(0)
         Assert.Equal(7L, handler.GetFileFacilityId(fileRow))
     End Sub
@@ -76,11 +72,11 @@ Public Class DatabaseTests
         Dim target As New DataSet
         efd.package.Connection.Fill(target, "dt_sample", New SafeSqlString("select facility_id, sample_id, sys_sample_code, sys_loc_code from dt_sample"))
         AddTable(target, "dt_test", "facility_id:Int32,sample_id:Int32,test_id:Int32,analytic_method,analysis_date:DateTime", "7|70|700|EPA 200.8|2024-01-11 09:00:00")
-        Dim row = LoadOne()
+        Dim row = LoadOne(efd)
         Assert.Equal("1234_S1_20240110", handler.ConcatenateSysSampleCode(row))
         Assert.Equal(70, handler.GetSampleId(row, target.Tables("dt_sample").NewRow))
         Assert.Equal(700, handler.GetTestID(row, target.Tables("dt_test").NewRow))
-        Dim other = LoadOne("Lab_Sample_ID=S2", "Analysis_Start_Date=")
+        Dim other = LoadOne(efd, "Lab_Sample_ID=S2", "Analysis_Start_Date=")
         Assert.Equal(-1, handler.GetSampleId(other, target.Tables("dt_sample").NewRow))
         Assert.Equal(-1, handler.GetTestID(other, target.Tables("dt_test").NewRow))
         Assert.Equal("CA0001_001_001", handler.popHt(target)("1234_S1_20240110"))
@@ -97,7 +93,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub ValuesForTheTargetRows()
-        Dim row = LoadOne("Reporting_Level=12", "Result=15", "Composite_Parent_Sample_ID=P1")
+        Dim row = LoadOne(efd, "Reporting_Level=12", "Result=15", "Composite_Parent_Sample_ID=P1")
         Assert.Equal("LAB1", handler.GetLabCode(row))
         Assert.Equal("001", handler.SplitPsCode(row, "wsf_state_asgn_id"))
         Assert.Equal("RL_to_MCL", handler.SetApprovalCode(row))
@@ -118,7 +114,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub Err71AgainstTheSampleHistory()
-        Dim row = LoadOne("Collection_Date=03/10/2024", "Analyte_Code=1005")
+        Dim row = LoadOne(efd, "Collection_Date=03/10/2024", "Analyte_Code=1005")
         handler.ERR71(New DataColumnChangeEventArgs(row, row.Table.Columns("Collection_Date"), row("Collection_Date")))
         Assert.True(HasError(handler, row, "Collection_Date", EddErrors.ERR_107))
         row("Collection_Date") = "01/10/2024"

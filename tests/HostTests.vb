@@ -24,10 +24,6 @@ Public Class HostTests
         Return AllControls(host).OfType(Of UltraGrid).First(Function(g) g.DataSource Is host.efd.Tables(table))
     End Function
 
-    Private Shared Function AllControls(ByVal parent As Control) As IEnumerable(Of Control)
-        Return parent.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(AllControls(c)))
-    End Function
-
     <Fact>
     Public Sub StartLoadsTheFormatReferenceValuesAndDatabaseAndCreatesTheHandler()
         Assert.Same(host.handler, host.efd.CustomHandler)

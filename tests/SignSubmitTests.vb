@@ -110,10 +110,6 @@ Public Class SignSubmitTests
         Assert.Equal(rows(1).ItemArray, copy.GetTable("Chems_Rads").Rows(1).ItemArray)
     End Sub
 
-    Private Shared Function AllControls(ByVal parent As Control) As IEnumerable(Of Control)
-        Return parent.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(AllControls(c)))
-    End Function
-
     <Fact>
     Public Sub AnEmptyUserOrPasswordIsRefused()
         Using form = Dialog("", "secret")

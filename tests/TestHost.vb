@@ -94,6 +94,14 @@ Public Module TestHost
         Return added.ToArray
     End Function
 
+    Public Function LoadOne(ByVal efd As EddFormatDefinition, ParamArray changes As String()) As DataRow
+        Return Load(efd.GetTable("Chems_Rads"), Sample(changes))(0)
+    End Function
+
+    Public Function AllControls(ByVal parent As Control) As IEnumerable(Of Control)
+        Return parent.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(AllControls(c)))
+    End Function
+
     Public Function HasError(ByVal handler As EddCustomHandler, ByVal row As DataRow, ByVal column As String, ByVal code As EddErrors) As Boolean
         Return row.GetColumnError(column).Contains(handler.ErrorMessage(code))
     End Function
