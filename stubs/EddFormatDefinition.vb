@@ -58,7 +58,7 @@ Namespace EarthSoft.EDP
         End Property
 
         Public Function IsCommentRow(ByVal row As DataRow) As Boolean
-            Return row(0).ToString.StartsWith("#")
+            Return CType(row.Table, EddTable).IsCommentRow(row)
         End Function
 
         Public Function GetTable(ByVal name As String) As EddTable

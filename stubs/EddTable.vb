@@ -37,17 +37,24 @@ Namespace EarthSoft.EDP
         End Function
 
         ''' <summary>
-        ''' A row of the given cells, by column name (ignoring case; unknown names and empty values
-        ''' skipped); a first value that starts with # stays, as a comment row.
+        ''' A load of rows of named cells (names matched ignoring case; unknown names and empty values
+        ''' skipped; a first value that starts with # stays, as a comment row); whether it added any.
         ''' </summary>
-        Friend Sub AddCells(ByVal cells As IEnumerable(Of KeyValuePair(Of String, String)))
-            Dim values(Columns.Count - 1) As Object
-            For Each cell In cells
-                If Columns.Contains(cell.Key) AndAlso cell.Value.Length > 0 Then values(Columns(cell.Key).Ordinal) = cell.Value
+        Friend Function LoadRows(ByVal cellRows As IEnumerable(Of IEnumerable(Of KeyValuePair(Of String, String)))) As Boolean
+            Dim count As Integer = 0
+            InitializeLoad()
+            For Each cells In cellRows
+                Dim values(Columns.Count - 1) As Object
+                For Each cell In cells
+                    If Columns.Contains(cell.Key) AndAlso cell.Value.Length > 0 Then values(Columns(cell.Key).Ordinal) = cell.Value
+                Next
+                If cells.Any AndAlso cells.First.Value.StartsWith("#") Then values(0) = cells.First.Value
+                Rows.Add(values)
+                count += 1
             Next
-            If cells.Any AndAlso cells.First.Value.StartsWith("#") Then values(0) = cells.First.Value
-            Rows.Add(values)
-        End Sub
+            FinalizeLoad()
+            Return count > 0
+        End Function
 
         Public Sub InitializeLoad()
             _loadStart = Rows.Count

@@ -39,13 +39,8 @@ Namespace EarthSoft.EDP.IO
                 If Not efd.Tables.Contains(sheet.TableName) OrElse sheet.Rows.Count = 0 Then Continue For
                 Dim table As EddTable = efd.GetTable(sheet.TableName)
                 Dim names = sheet.Rows(0).ItemArray.Select(Function(name) name.ToString).ToList
-                table.InitializeLoad()
-                For Each source As DataRow In sheet.Rows.Cast(Of DataRow).Skip(1)
-                    If source.ItemArray.All(Function(value) value.ToString.Length = 0) Then Continue For
-                    table.AddCells(names.Select(Function(name, index) New KeyValuePair(Of System.String, System.String)(name, source(index).ToString)))
-                    loaded = True
-                Next
-                table.FinalizeLoad()
+                Dim rows = sheet.Rows.Cast(Of DataRow).Skip(1).Where(Function(source) source.ItemArray.Any(Function(value) value.ToString.Length > 0))
+                loaded = table.LoadRows(rows.Select(Function(source) names.Select(Function(name, index) New KeyValuePair(Of System.String, System.String)(name, source(index).ToString)))) OrElse loaded
             Next
             Return loaded
         End Function
@@ -61,12 +56,7 @@ Namespace EarthSoft.EDP.IO
             For Each table As EddTable In efd.Tables
                 Dim elements = document.DocumentElement.ChildNodes.OfType(Of XmlElement).Where(Function(x) System.String.Equals(x.Name, table.TableName, StringComparison.OrdinalIgnoreCase)).ToList
                 If elements.Count = 0 Then Continue For
-                table.InitializeLoad()
-                For Each element In elements
-                    table.AddCells(element.ChildNodes.OfType(Of XmlElement).Select(Function(cell) New KeyValuePair(Of System.String, System.String)(cell.Name, cell.InnerText)))
-                    loaded = True
-                Next
-                table.FinalizeLoad()
+                loaded = table.LoadRows(elements.Select(Function(element) element.ChildNodes.OfType(Of XmlElement).Select(Function(cell) New KeyValuePair(Of System.String, System.String)(cell.Name, cell.InnerText)))) OrElse loaded
             Next
             Return loaded
         End Function

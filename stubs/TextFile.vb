@@ -30,18 +30,15 @@ Namespace EarthSoft.EDP.IO
             Dim header As System.String = reader.ReadLine
             If header Is Nothing Then Return False
             Dim names As List(Of System.String) = Fields(header, separator, delimiter).Select(Function(name) name.Trim).ToList
-            Dim count As Integer = 0
-            table.InitializeLoad()
+            Return table.LoadRows(Lines(reader).Where(Function(line) line.Trim.Length > 0).Select(Function(line) names.Zip(Fields(line, separator, delimiter), Function(name, value) New KeyValuePair(Of System.String, System.String)(name, value))))
+        End Function
+
+        Private Shared Iterator Function Lines(ByVal reader As StreamReader) As IEnumerable(Of System.String)
             Dim line As System.String = reader.ReadLine
             While line IsNot Nothing
-                If line.Trim.Length > 0 Then
-                    table.AddCells(names.Zip(Fields(line, separator, delimiter), Function(name, value) New KeyValuePair(Of System.String, System.String)(name, value)))
-                    count += 1
-                End If
+                Yield line
                 line = reader.ReadLine
             End While
-            table.FinalizeLoad()
-            Return count > 0
         End Function
 
         Private Shared Function Fields(ByVal line As System.String, ByVal separator As Char, ByVal delimiter As Char) As List(Of System.String)
