@@ -1,17 +1,19 @@
 ' Stand-ins for the host program's readers of workbooks, XML, Access files and zip packages
 ' (EarthSoft.EDP.IO), not the host's own code. Workbooks are read by ExcelDataReader, Access files
-' by Debian's mdbtools, zips by SharpZipLib. Each reader that loads rows adds them between the
+' by Debian's mdbtools, zips by SharpZipLib; a workbook's cell reads as the workbook shows it, through
+' its number format (ExcelNumberFormat). Each reader that loads rows adds them between the
 ' table's InitializeLoad and FinalizeLoad, and returns whether it loaded anything.
 Imports System.Globalization
 Imports System.Xml
 Imports ExcelDataReader
+Imports ExcelNumberFormat
 Imports ICSharpCode.SharpZipLib.Zip
 
 Namespace EarthSoft.EDP.IO
 
     Public Class ExcelFile
 
-        ''' <summary>One table per sheet, in sheet order, every cell as it stands; no header is taken.</summary>
+        ''' <summary>One table per sheet, in sheet order, every cell as the workbook shows it (an empty one null); no header is taken.</summary>
         Public Shared Function ImportWorkbook(ByVal filename As System.String) As DataSet
             Dim workbook As New DataSet
             Using stream As FileStream = File.OpenRead(filename), reader As IExcelDataReader = ExcelReaderFactory.CreateReader(stream)
@@ -23,7 +25,8 @@ Namespace EarthSoft.EDP.IO
                         End While
                         Dim values(reader.FieldCount - 1) As Object
                         For index As Integer = 0 To reader.FieldCount - 1
-                            values(index) = Convert.ToString(reader.GetValue(index), CultureInfo.InvariantCulture)
+                            Dim value As Object = reader.GetValue(index)
+                            If value IsNot Nothing Then values(index) = New NumberFormat(reader.GetNumberFormatString(index)).Format(value, CultureInfo.InvariantCulture)
                         Next
                         sheet.Rows.Add(values)
                     End While

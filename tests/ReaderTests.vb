@@ -75,6 +75,11 @@ Public Class ReaderTests
         Assert.True(handler.Open(Data(name), efd))
         Assert.Equal(2, Chems.Rows.Count)
         Assert.True(HasError(handler, Chems.Rows(1), "Result", EddErrors.ERR_1))
+        ' Typed dates, times and numbers read as the workbook shows them: the same rows and flags as a .csv's.
+        Dim csv As EddFormatDefinition = Nothing
+        NewHandler(csv).Open(Write("chems.csv", Delimited(",", Sample(), Sample("Lab_Sample_ID=S2", "Lab_Receipt_Date=01/10/2099", "Result=0.5"))), csv, "Chems_Rads")
+        Dim flags = Function(row As DataRow) String.Join("|", row.Table.Columns.Cast(Of DataColumn).Select(Function(c) row(c).ToString & "=" & row.GetColumnError(c)))
+        Assert.Equal(csv.GetTable("Chems_Rads").Rows.Cast(Of DataRow).Select(flags), Chems.Rows.Cast(Of DataRow).Select(flags))
     End Sub
 
     <Fact>
@@ -85,6 +90,8 @@ Public Class ReaderTests
         Assert.Equal(3, Chems.Rows.Count)
         Assert.Equal("S1", Chems.Rows(2)("Lab_Sample_ID"))
         Assert.Equal("01/10/2024", Chems.Rows(2)("Collection_Date"))
+        ' The sample row's empty cells stay null in the result rows under it, like its own.
+        Assert.Equal("", Chems.Rows(2).GetColumnError("Collection_Address"))
         Assert.True(HasError(handler, Chems.Rows(2), "Result", EddErrors.ERR_1))
         Assert.Equal("report.pdf", efd.GetTable("Files").Rows(1)("file_name"))
     End Sub
