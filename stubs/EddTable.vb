@@ -1,7 +1,7 @@
 ' Stand-in for the host program's EDD table, column, lookup and enumeration (EarthSoft.EDP), not
 ' the host's own code. Rows come in between InitializeLoad and FinalizeLoad; FinalizeLoad runs the
 ' host's own checks on every cell of each loaded row that is not a comment row, and raises
-' ColumnChanged for the cell so that the handler's rules run.
+' ColumnChanged for the cell so that the handler's rules run; an edited cell gets the same.
 Namespace EarthSoft.EDP
 
     Public Class EddTable
@@ -73,12 +73,15 @@ Namespace EarthSoft.EDP
         End Sub
 
         ''' <summary>
-        ''' The host's own checks of one cell (a value outside the column's Enumeration or without a
-        ''' match in its Lookup), then ColumnChanged for it. A rule that fails is logged.
+        ''' A changed cell (an edit, or a check) gets the host's own checks (a value outside the
+        ''' column's Enumeration or without a match in its Lookup), then ColumnChanged so that the
+        ''' handler's rules run.
         ''' </summary>
-        Public Sub CheckCell(ByVal row As DataRow, ByVal column As EddColumn)
+        Protected Overrides Sub OnColumnChanged(ByVal e As DataColumnChangeEventArgs)
             Dim handler As EddCustomHandler = CType(DataSet, EddFormatDefinition).CustomHandler
-            If handler IsNot Nothing Then
+            Dim column = TryCast(e.Column, EddColumn)
+            If handler IsNot Nothing AndAlso column IsNot Nothing Then
+                Dim row As DataRow = e.Row
                 Dim value As String = row(column).ToString
                 If column.Enumeration IsNot Nothing Then
                     If value.Length > 0 AndAlso Not column.Enumeration.Contains(value) Then
@@ -95,6 +98,11 @@ Namespace EarthSoft.EDP
                     End If
                 End If
             End If
+            MyBase.OnColumnChanged(e)
+        End Sub
+
+        ''' <summary>Checks one cell as a change of it does; a rule that fails is logged.</summary>
+        Public Sub CheckCell(ByVal row As DataRow, ByVal column As EddColumn)
             Try
                 OnColumnChanged(New DataColumnChangeEventArgs(row, column, row(column)))
             Catch ex As Exception

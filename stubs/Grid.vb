@@ -32,6 +32,8 @@ Namespace Infragistics.Win.UltraWinGrid
         Public Sub Bind(ByVal table As EddTable, ParamArray buttonColumns As System.String())
             AutoGenerateColumns = False
             AllowUserToAddRows = False
+            ' unbound first: the columns of a bound grid with a current cell can't be replaced
+            DataSource = Nothing
             Columns.Clear()
             For Each column As DataColumn In table.Columns
                 Dim eddColumn = TryCast(column, EddColumn)
@@ -47,7 +49,7 @@ Namespace Infragistics.Win.UltraWinGrid
                     list.Items.AddRange(values.Concat(table.AsEnumerable.Select(Function(r) r(column).ToString)).Where(Function(v) v.Length > 0).Distinct.ToArray)
                     gridColumn = list
                 Else
-                    gridColumn = New DataGridViewTextBoxColumn
+                    gridColumn = New DataGridViewTextBoxColumn With {.CellTemplate = New TextCell}
                 End If
                 gridColumn.Name = column.ColumnName
                 gridColumn.HeaderText = column.ColumnName
@@ -90,6 +92,16 @@ Namespace Infragistics.Win.UltraWinGrid
         Protected Overrides Sub OnDataError(ByVal displayErrorDialogIfNoHandler As Boolean, ByVal e As DataGridViewDataErrorEventArgs)
             e.ThrowException = False
         End Sub
+    End Class
+
+    ''' <summary>A text cell that holds null when it is cleared, as the vendor's grid stores it.</summary>
+    Friend Class TextCell
+        Inherits DataGridViewTextBoxCell
+
+        Public Overrides Function ParseFormattedValue(ByVal formattedValue As Object, ByVal cellStyle As DataGridViewCellStyle, ByVal formattedValueTypeConverter As ComponentModel.TypeConverter, ByVal valueTypeConverter As ComponentModel.TypeConverter) As Object
+            If Equals(formattedValue, System.String.Empty) Then Return DBNull.Value
+            Return MyBase.ParseFormattedValue(formattedValue, cellStyle, formattedValueTypeConverter, valueTypeConverter)
+        End Function
     End Class
 
     Public Class CellEventArgs

@@ -41,18 +41,30 @@ Public Class HostTests
         Dim rows = host.efd.Tables("Chems_Rads").Rows
         chems.Rows(2).Cells("Result").Value = "2"
         Assert.Equal("", rows(2).GetColumnError("Result") & rows(2).GetColumnError("Reporting_Level"))
+        ' A cell cleared in the grid holds null, as a required value that is missing.
+        chems.CurrentCell = chems.Rows(2).Cells("Result")
+        chems.BeginEdit(True)
+        chems.EditingControl.Text = ""
+        chems.EndEdit()
+        Assert.True(HasError(host.handler, rows(2), "Result", EddErrors.ERR11))
         chems.Rows(1).Cells("Lab_Sample_ID").Value = "S3"
         Assert.True(HasError(host.handler, rows(1), "Lab_Sample_ID", 38))
         chems.Rows(1).Cells("Lab_Sample_ID").Value = "S1"
         ' Mending the second S3 row's PS_Code clears the first S3 row's flag too.
         chems.Rows(4).Cells("PS_Code").Value = "CA0002_001_001"
         Assert.Equal("", rows(1).GetColumnError("Lab_Sample_ID") & rows(3).GetColumnError("Lab_Sample_ID") & rows(4).GetColumnError("Lab_Sample_ID"))
+        ' Opening another file after an edit keeps the window running and shows the new rows.
+        Assert.True(host.OpenFile(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Files.txt")))
+        Assert.Equal(1, Grid("Files").RowCount)
     End Sub
 
     <Fact>
     Public Sub AValuePickedFromACellsListIsCommittedAndChecked()
         host.OpenFile(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Chems_Rads.csv"))
         Dim chems = Grid("Chems_Rads")
+        ' An edit gets the host's own checks too; a value picked from the list then clears their flag.
+        chems.Rows(4).Cells("PS_Code").Value = "CA9999"
+        Assert.True(HasError(host.handler, host.efd.Tables("Chems_Rads").Rows(4), "PS_Code", EddErrors.NotInEnumeration))
         chems.CurrentCell = chems.Rows(4).Cells("PS_Code")
         chems.BeginEdit(True)
         Dim list = CType(chems.EditingControl, ComboBox)
