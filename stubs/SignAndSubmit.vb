@@ -1,8 +1,9 @@
 ' Stand-ins for the host program's signing of an EDD (EarthSoft.EDP) and for the state's
 ' submission server (EarthSoft.enterprise.earthsoft.com), not their own code. A signed EDD is a zip
-' of each table that has rows as <table>.txt tab-separated text and a signature.usr entry (user, password hash,
-' checksum of the data); the server keeps each session's bytes and stores them, checked against
-' the checksum, in the folder that its URL names.
+' of each table that has rows as <table>.txt tab-separated text, a picked file's bytes in place of
+' its reference, and a signature.usr entry (user, password hash, checksum of the data); the server
+' keeps each session's bytes and stores them, checked against the checksum, in the folder that its
+' URL names.
 Imports System.Globalization
 Imports System.Text
 Imports EarthSoft.Common.Utilities
@@ -11,6 +12,7 @@ Imports ICSharpCode.SharpZipLib.Zip
 Namespace EarthSoft.EDP
 
     Partial Public Class EddFormatDefinition
+        Private Const FileReference As System.String = "edp.file::"
 
         Public Function SignAndSave(ByVal fileName As System.String, ByVal user As System.String, ByVal passwordHash As System.String, ByVal dateFormat As System.String, ByVal timeFormat As System.String) As Boolean
             Using stream As FileStream = File.Create(fileName)
@@ -50,7 +52,12 @@ Namespace EarthSoft.EDP
             Return text.ToString
         End Function
 
+        ''' <summary>A cell as the signed EDD holds it: a date or time in the given format, a picked file's reference (Base64 of the UTF-16 text edp.file:: and its path) as the file's bytes.</summary>
         Private Shared Function CellText(ByVal row As DataRow, ByVal column As EddColumn, ByVal dateFormat As System.String, ByVal timeFormat As System.String) As System.String
+            If column.ColumnName = CType(row.Table, EddTable).FileContentColumn AndAlso Not row.IsNull(column) Then
+                Dim reference As System.String = Encoding.Unicode.GetString(Convert.FromBase64String(row(column).ToString))
+                If reference.StartsWith(FileReference) Then Return Convert.ToBase64String(File.ReadAllBytes(reference.Substring(FileReference.Length)))
+            End If
             Dim format As System.String = If(column.DateTimeType = EddColumn.DateTimeTypes.time_only, timeFormat, dateFormat)
             Dim value As DateTime
             If column.DefinedType Is GetType(DateTime) AndAlso format.Length > 0 AndAlso DateTime.TryParseExact(row(column).ToString, column.Format, CultureInfo.InvariantCulture, DateTimeStyles.None, value) Then

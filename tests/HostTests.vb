@@ -95,6 +95,12 @@ Public Class HostTests
         Assert.Equal(Path.GetFileName(picked), row("file_name"))
         Assert.Equal(".pdf", row("file_type"))
         Assert.False(row.IsNull("file_date") OrElse row.IsNull("content"))
+        ' The signed EDD carries the picked file's bytes.
+        Dim saved = picked & ".zip"
+        Assert.True(host.efd.SignAndSave(saved, "lab1", "", "", ""))
+        Dim copy As EddFormatDefinition = Nothing
+        Assert.True(NewHandler(copy).Open(saved, copy))
+        Assert.Equal(Convert.ToBase64String(File.ReadAllBytes(picked)), copy.GetTable("Files").Rows(0)("content"))
     End Sub
 
     <Fact>

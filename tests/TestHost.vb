@@ -1,8 +1,7 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Joins the handler as the host does (DESIGN.md, "How the host runs the handler"), on a small
-''' reference values set made here.
+''' Joins the handler as the host does, on a small reference values set made here.
 ''' </summary>
 Public Module TestHost
 
