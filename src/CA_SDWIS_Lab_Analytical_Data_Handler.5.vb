@@ -120,7 +120,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
 
                     AddError(e.Row, e.Row.Table.Columns("Lab_Sample_ID"), 38)
 
-                    err40LineList.Add(dr("line"))
+                    err40LineList.Add(filteredDtRow("line"))
                     UpdateCells_ERR40 = True
                     Return
 
@@ -146,6 +146,8 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         Dim dr As DataRow = e.Row
         Dim dlr As Double
 
+        ' Error 67 stays only while the value is a number written with a letter.
+        RemoveError(e.Row, e.Column, 67)
         If Not dr.IsNull(e.Column) Then
 
             If Double.TryParse(dr(e.Column).ToString, dlr) = True Then

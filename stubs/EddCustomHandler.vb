@@ -28,6 +28,8 @@ Namespace EarthSoft.EDP
                     Return "The value has no match in the lookup values."
                 Case EddErrors.Type66
                     Return "A value is required."
+                Case 67
+                    Return "Write the number in plain digits, without a letter."
             End Select
             Return String.Format("Error {0}", CInt(err))
         End Function

@@ -5,7 +5,7 @@ create table dt_sdwis_water_system (equis_sys_loc_code text, equis_facility_code
 create table dt_facility (facility_id integer primary key, facility_code text);
 create table dt_location (sys_loc_code text, status_flag text);
 create table dt_sample (facility_id integer, sample_id integer, sys_sample_code text, sample_name text, sample_date datetime, sys_loc_code text);
-create table dt_test (facility_id integer, test_id integer, sample_id integer);
+create table dt_test (facility_id integer, test_id integer, sample_id integer, analytic_method text, analysis_date datetime);
 create table dt_result (facility_id integer, test_id integer, cas_rn text);
 create table rt_analyte (cas_rn text);
 create table rt_analyte_var (cas_rn text, cas_rn_var text);

@@ -52,6 +52,11 @@ Public Class CoreTests
         row("Result") = "2"
         Assert.False(HasError(handler, row, "Result", EddErrors.ERR_1))
         Assert.False(HasError(handler, row, "Reporting_Level", EddErrors.ERR_1))
+        ' A number written with a letter is flagged until it is written in digits.
+        row("Result") = "1E1"
+        Assert.True(HasError(handler, row, "Result", CType(67, EddErrors)))
+        row("Result") = "10"
+        Assert.False(HasError(handler, row, "Result", CType(67, EddErrors)))
     End Sub
 
     <Fact>
@@ -59,7 +64,6 @@ Public Class CoreTests
         Dim efd As EddFormatDefinition = Nothing
         Dim handler = NewHandler(efd)
         Assert.Equal("Date cannot be in the future.", handler.ErrorMessage(EddErrors.ERR_5))
-        Assert.Equal("Error 67", handler.ErrorMessage(CType(67, EddErrors)))
         ' Reporting level 20 UG/L exceeds arsenic's MCL of 10 (ERR_44, a warning); 0.02 MG/L is 20 UG/L.
         Dim rows = Load(efd.GetTable("Chems_Rads"), Sample("Reporting_Level=20", "Result=30"), Sample("Lab_Sample_ID=S2", "Reporting_Level=0.02", "Reporting_Level_Units=MG/L", "Result=30"))
         Assert.Contains("(warning) " & handler.ErrorMessage(EddErrors.ERR_44), rows(0).GetColumnError("Reporting_Level"))

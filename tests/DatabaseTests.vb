@@ -17,7 +17,7 @@ Public Class DatabaseTests
                 "insert into st_user values ('user1', '1234')",
                 "insert into dt_facility values (7, 'CA0001'), (8, 'CA0002')",
                 "insert into dt_sample values (7, 70, '1234_S1_20240110', 'S1', '2024-01-10', 'CA0001_001_001')",
-                "insert into dt_test values (7, 700, 70)", "insert into dt_result values (7, 700, '7440-38-2')",
+                "insert into dt_test values (7, 700, 70, 'EPA 200.8', '2024-01-11 09:00:00')", "insert into dt_result values (7, 700, '7440-38-2')",
                 "insert into rt_analyte values ('7440-38-2')", "insert into rt_analyte_var values ('7440-38-2', '1005')",
                 "insert into DT_SDWIS_LAB_SAMPLE values (41, 7, 'CA0001_001_001', 'B1')")
         Dim package = NewPackage()
@@ -71,7 +71,7 @@ Public Class DatabaseTests
     Public Sub SampleAndTestIds()
         Dim target As New DataSet
         efd.package.Connection.Fill(target, "dt_sample", New SafeSqlString("select facility_id, sample_id, sys_sample_code, sys_loc_code from dt_sample"))
-        AddTable(target, "dt_test", "facility_id:Int32,sample_id:Int32,test_id:Int32,analytic_method,analysis_date:DateTime", "7|70|700|EPA 200.8|2024-01-11 09:00:00")
+        efd.package.Connection.Fill(target, "dt_test", New SafeSqlString("select * from dt_test"))
         Dim row = LoadOne(efd)
         Assert.Equal("1234_S1_20240110", handler.ConcatenateSysSampleCode(row))
         Assert.Equal(70, handler.GetSampleId(row, target.Tables("dt_sample").NewRow))
@@ -84,7 +84,10 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub EuidsAreReusedOrReserved()
-        Dim source = AddTable(New DataSet, "source", "PS_Code,B_LAB_SAMPLE_NUM", "CA0001_001_001|B1", "CA0001_001_001|B2")
+        Dim csv = database & ".csv"
+        File.WriteAllText(csv, Delimited(",", Sample("B_LAB_SAMPLE_NUM=B1"), Sample("Lab_Sample_ID=S2", "B_LAB_SAMPLE_NUM=B2")))
+        Assert.True(handler.Open(csv, efd, "Chems_Rads"))
+        Dim source = efd.GetTable("Chems_Rads")
         Dim target As New DataTable("DT_SDWIS_LAB_SAMPLE")
         Assert.Equal(41, handler.GetEuid(source.Rows(0), target.NewRow))
         Dim first = handler.GetEuid(source.Rows(1), target.NewRow)

@@ -53,6 +53,9 @@ Public Class HostTests
         ' Mending the second S3 row's PS_Code clears the first S3 row's flag too.
         chems.Rows(4).Cells("PS_Code").Value = "CA0002_001_001"
         Assert.Equal("", rows(1).GetColumnError("Lab_Sample_ID") & rows(3).GetColumnError("Lab_Sample_ID") & rows(4).GetColumnError("Lab_Sample_ID"))
+        ' Given the Lab_Sample_ID of S2's row, which has another PS_Code, a row is flagged and so is S2's.
+        chems.Rows(4).Cells("Lab_Sample_ID").Value = "S2"
+        Assert.True(HasError(host.handler, rows(4), "Lab_Sample_ID", 38) AndAlso HasError(host.handler, rows(2), "Lab_Sample_ID", 38))
         ' Opening another file after an edit keeps the window running and shows the new rows.
         Assert.True(host.OpenFile(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Files.txt")))
         Assert.Equal(1, Grid("Files").RowCount)
