@@ -4,9 +4,9 @@ Imports Infragistics.Win.UltraWinGrid
 Imports Mono.Data.Sqlite
 
 ''' <summary>
-''' The host program's part, in the fewest lines: it
-''' loads the format, the reference values and the database, creates the handler, opens EDD files
-''' through it, prints every error and warning, and shows one grid per table.
+''' The host program's part, in the fewest lines: it loads the format, the reference values and the
+''' database, creates the handler, opens EDD files through it, prints every error and warning, and
+''' shows one grid per table.
 ''' </summary>
 Public Class Host
     Inherits Form
