@@ -311,8 +311,8 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
 
     Friend Sub ERR60(ByVal e As DataColumnChangeEventArgs)
         Dim value As String = e.ProposedValue.ToString
-        Dim number As Integer = 0
-        Integer.TryParse(value, number)
+        Dim number As Double = 0
+        Double.TryParse(value, number)
         ' For analyte 4006, a negative result depends on the analysis method being in
         ' myNegativeAnalytesMethod. Other analytes depend on myNegativeAnalytes. The "4006"
         ' comparison is exact and case-sensitive.

@@ -62,7 +62,7 @@ Public Class RuleTests
         Assert.True(HasError(handler, lessThan, "Less_Than_Indicator", EddErrors.ERR_15))
         Assert.True(HasError(handler, LoadOne(efd, "Lab_Sample_ID=E", "Result=", "Result_Units="), "Less_Than_Indicator", EddErrors.ERR_36))
         Assert.True(HasError(handler, LoadOne(efd, "Lab_Sample_ID=F", "Result=1,5"), "Result", EddErrors.ERR_59))
-        Assert.True(HasError(handler, LoadOne(efd, "Lab_Sample_ID=G", "Result=-2"), "Result", EddErrors.ERR_60))
+        Assert.True(HasError(handler, LoadOne(efd, "Lab_Sample_ID=G", "Result=-0.5"), "Result", EddErrors.ERR_60))
     End Sub
 
     <Fact>
