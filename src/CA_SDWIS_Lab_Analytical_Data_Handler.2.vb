@@ -270,12 +270,13 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler : Inherits EddCustomHa
     End Sub
 
     ''' <summary>
-    ''' Detaching the ERR58 handler keeps a bulk load from rerunning ERR58 on every cell.
-    ''' AfterDataLoad runs it once and then reattaches it.
+    ''' Detaching the ERR58 and ERR40 handlers keeps a bulk load from rerunning them on every cell.
+    ''' AfterDataLoad runs ERR58 once and then reattaches both.
     ''' </summary>
     Private Sub Chem_Rads_BeforeDataLoad(table As EddTable)
         'remove any event handlers
         RemoveHandler Chems_Rads.ColumnChanged, AddressOf myNewMethodCallsErr58
+        RemoveHandler Chems_Rads.ColumnChanged, AddressOf myNewMethodCallsErr40
     End Sub
 
     Private Sub Chem_Rads_AfterDataLoad(table As EddTable)
@@ -336,8 +337,9 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler : Inherits EddCustomHa
                 End If
             End If
 
+            ' Every cell whose value reads as a number is checked for commas.
             For Each c As DataColumn In r.Table.Columns
-                If IsNumeric(c.DataType) Then
+                If IsNumeric(r(c)) Then
                     ERR59(New System.Data.DataColumnChangeEventArgs(r, c, r(c)))
                 End If
             Next

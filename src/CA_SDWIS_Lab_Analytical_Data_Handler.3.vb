@@ -16,7 +16,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         ' ~~~~~~~~~~~~~~~ if "Less_Than_Indicator" = N or null...~~~~~~~~~~~~~~~~~ 
         'start with "ERR08" error checking 
         If (dRow.IsNull("Less_Than_Indicator") OrElse Utilities.String.ToUpper(dRow("Less_Than_Indicator")) = "N") AndAlso _
-            dRow.Item("Composite_YN").ToString.ToLowerInvariant() <> "Y" AndAlso dRow.Item("Composite_Parent_YN").ToString.ToLowerInvariant() <> "N" Then
+            dRow.Item("Composite_YN").ToString.ToUpperInvariant() <> "Y" AndAlso dRow.Item("Composite_Parent_YN").ToString.ToUpperInvariant() <> "N" Then
             'then it is required that both "Result"  & "Result_Units" are populated
             If dRow.IsNull("Result") Then
                 ' The two columns are checked separately, so a row can carry ERR08 on either one
@@ -337,7 +337,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         Dim dRow As DataRow = e.Row
         Dim rdl As Double
         ' A reporting level that does not parse as a number, or a row missing analyte, units or
-        ' method, skips the limit check entirely.
+        ' method, or an analyte with no mapping, clears both limit flags.
         If Me.dbTables.Tables.Contains("dt_action_level_parameter") AndAlso Not dRow.IsNull("Reporting_Level") AndAlso Double.TryParse(dRow("Reporting_Level"), rdl) _
             AndAlso Not dRow.IsNull("Analyte_Code") _
             AndAlso Not dRow.IsNull("Reporting_Level_Units") _
@@ -415,13 +415,20 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                         Me.AddError(e.Row, e.Row.Table.Columns("Reporting_Level"), EarthSoft.EDP.EddErrors.ERR45)
                         Me.RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level"), EarthSoft.EDP.EddErrors.ERR44)
                     Else
+                        Me.RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level"), EarthSoft.EDP.EddErrors.ERR44)
                         Me.RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level"), EarthSoft.EDP.EddErrors.ERR45)
                     End If
                 Else
                     Me.RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level"), EarthSoft.EDP.EddErrors.ERR44)
                     Me.RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level"), EarthSoft.EDP.EddErrors.ERR45)
                 End If
+            Else
+                Me.RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level"), EarthSoft.EDP.EddErrors.ERR44)
+                Me.RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level"), EarthSoft.EDP.EddErrors.ERR45)
             End If
+        Else
+            Me.RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level"), EarthSoft.EDP.EddErrors.ERR44)
+            Me.RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level"), EarthSoft.EDP.EddErrors.ERR45)
         End If
     End Sub
 

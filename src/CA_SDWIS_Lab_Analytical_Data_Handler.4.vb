@@ -19,6 +19,9 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         ' 2. convert it to the unit of the DLR if necessary
         ' 3. compare it with the action level
         'Applies to Chems Rad table
+        ' Both flags are cleared first, so each stays only while a branch below sets it again.
+        RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level"), EddErrors.Type46)
+        RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level"), EddErrors.Type41)
         If dbTables.Tables.Contains("dt_action_level_parameter") AndAlso
            (Not row.IsNull("Reporting_Level")) Then
             If Double.TryParse(row("Reporting_Level"), reportingLevelDecimal) AndAlso
@@ -335,7 +338,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             myRows = tblCompositeParent.Select("Composite_Parent_YN='N' and " & "Composite_Parent_Sample_ID='" & compositeParent_SampleID.Replace("'", "''") & "'")
             If myRows.Length > 0 Then
                 For Each myrow As DataRow In myRows
-                    If myrow("PS_Code") = analyte_Dataset_ID Then
+                    If myrow("PS_Code").ToString = analyte_Dataset_ID Then
                         singleMatch = True
                     Else
 
@@ -521,7 +524,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             If myRows.Length > 0 Then
 
                 For Each myrow In myRows
-                    If myrow("Sample_Type") <> row("Sample_Type") Then
+                    If myrow("Sample_Type").ToString <> row("Sample_Type").ToString Then
                         sampleTypeMatch = True
                     End If
                 Next

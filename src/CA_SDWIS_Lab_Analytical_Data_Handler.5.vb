@@ -128,8 +128,8 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                     ' A matching row now agrees with this one, so its own error 38 is cleared. Its
                     ' line is recorded so the grid repaints it.
                     RemoveError(filteredDtRow, filteredDtRow.Table.Columns("Lab_Sample_ID"), 38)
-                    If Not err40LineList.Contains(dr("line")) Then
-                        err40LineList.Add(dr("line"))
+                    If Not err40LineList.Contains(filteredDtRow("line")) Then
+                        err40LineList.Add(filteredDtRow("line"))
                     End If
                     UpdateCells_ERR40 = True
                 End If
@@ -421,6 +421,11 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
 
         ' Rows whose first cell contains "#" are skipped before any date parsing.
         If afDataRow(0).ToString.Contains("#") Then Exit Function
+        ' An empty or unreadable collection date has no year to compare, so it clears error 107.
+        If Not DateTime.TryParse(afDataRow("Collection_Date").ToString, Nothing) Then
+            RemoveError(e.Row, e.Row.Table.Columns("Collection_Date"), 107)
+            Exit Function
+        End If
 
         Dim collectionDate = DateTime.Parse(afDataRow("Collection_Date").ToString).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
         Dim sampleName = afDataRow("Lab_Sample_ID").ToString

@@ -228,7 +228,9 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
 
     Public Function GetTestID(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As Int32
         Dim sdwisKey = New SDWISTestAlternateKey
-        sdwisKey.facility_id = GetFacilityId(eddRow)
+        ' An unknown facility gets -1, as GetSampleId gives for it, so no test is found.
+        Dim facilityId = GetFacilityId(eddRow)
+        sdwisKey.facility_id = If(IsDBNull(facilityId), -1, facilityId)
         sdwisKey.sample_id = GetSampleId(eddRow, targetRow)
         sdwisKey.analytic_method = eddRow.Item("Analysis_Method_Code").ToString()
         sdwisKey.analysis_date = MyBase.GetDate(eddRow, "Analysis_Start_Date", "Analysis_Start_Time")
@@ -358,11 +360,12 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
     Public Function GetEuid(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As Integer
         Dim ds As New DataSet
         Dim sqlstr As String = String.Empty
+        ' The facility id is quoted, so an unknown facility (DBNull) reads as '' and matches no row.
         Select Case targetRow.Table.TableName.ToUpperInvariant
             Case "DT_SDWIS_LAB_SAMPLE"
-                sqlstr = String.Format("select euid from DT_SDWIS_LAB_SAMPLE where facility_id = {0} and sys_loc_code='{1}' and B_LAB_SAMPLE_NUM='{2}'", GetFacilityId(eddRow), eddRow("PS_Code").ToString.Replace("'", "''"), eddRow("B_LAB_SAMPLE_NUM").ToString.Replace("'", "''"))
+                sqlstr = String.Format("select euid from DT_SDWIS_LAB_SAMPLE where facility_id = '{0}' and sys_loc_code='{1}' and B_LAB_SAMPLE_NUM='{2}'", GetFacilityId(eddRow), eddRow("PS_Code").ToString.Replace("'", "''"), eddRow("B_LAB_SAMPLE_NUM").ToString.Replace("'", "''"))
             Case "DT_SDWIS_LAB_RESULT"
-                sqlstr = String.Format("select euid from DT_SDWIS_LAB_RESULT where facility_id = {0} and sys_loc_code='{1}' and B_LAB_SAMPLE_NUMBER='{2}'", GetFacilityId(eddRow), eddRow("PS_Code").ToString.Replace("'", "''"), eddRow("B_LAB_SAMPLE_NUMBER").ToString.Replace("'", "''"))
+                sqlstr = String.Format("select euid from DT_SDWIS_LAB_RESULT where facility_id = '{0}' and sys_loc_code='{1}' and B_LAB_SAMPLE_NUMBER='{2}'", GetFacilityId(eddRow), eddRow("PS_Code").ToString.Replace("'", "''"), eddRow("B_LAB_SAMPLE_NUMBER").ToString.Replace("'", "''"))
         End Select
 
         _eddFormatDefinition.Package.Connection.Fill(ds, targetRow.Table.TableName, New SafeSqlString(sqlstr))
@@ -408,8 +411,10 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             If (Not eddRow.IsNull("Analyte_Code")) AndAlso (Not eddRow.IsNull("Reporting_Level_Units")) Then
                 Dim reportingUnits As String = eddRow("Reporting_Level_Units").ToString
                 Dim row = _eddFormatDefinition.Package.Tables("rt_analyte_var").Select(String.Format("cas_rn_var = '{0}' and var_system = 'SDWIS_Analyte_Code'", eddRow("Analyte_Code").ToString.Replace("'", "''")))
+                ' An analyte code with no mapping is passed through, as RemapAnalyteCode does.
+                Dim casRn As String = If(row.Length > 0, row(0)!cas_rn.ToString, eddRow("Analyte_Code").ToString)
                 ' Only the first MCL row found for the analyte's cas_rn is used.
-                Dim mclRows = dbTables.Tables("dt_action_level_parameter").Select(String.Format("action_level_code like '%MCL%' and action_level is not null and param_code = '{0}'", row(0)!cas_rn.ToString.Replace("'", "''")))
+                Dim mclRows = dbTables.Tables("dt_action_level_parameter").Select(String.Format("action_level_code like '%MCL%' and action_level is not null and param_code = '{0}'", casRn.Replace("'", "''")))
                 If mclRows.Length > 0 Then
                     Dim mclLevel As Double = reportingLevel
                     Dim targetUnits As String = mclRows(0)!unit.ToString
@@ -431,7 +436,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                     End If
                 End If
 
-                Dim dlrRows = dbTables.Tables("dt_action_level_parameter").Select(String.Format("action_level_code like '%DLR%' and action_level is not null and param_code = '{0}'", row(0)!cas_rn.ToString.Replace("'", "''")))
+                Dim dlrRows = dbTables.Tables("dt_action_level_parameter").Select(String.Format("action_level_code like '%DLR%' and action_level is not null and param_code = '{0}'", casRn.Replace("'", "''")))
                 If dlrRows.Length > 0 Then
                     Dim dlrLevel As Double = reportingLevel
                     Dim targetUnits As String = dlrRows(0)!unit.ToString

@@ -49,7 +49,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         Dim hasBOM As Boolean = EarthSoft.EDP.IO.TextFile.FileHasBOM(fileName)
 
         ' An empty file loads nothing, and the result then depends only on rows already in edt.
-        If File.OpenRead(fileName).Length > 0 Then
+        If New FileInfo(fileName).Length > 0 Then
             Dim sr As StreamReader
             If hasBOM Then
                 sr = New StreamReader(File.OpenRead(fileName), True)
@@ -255,8 +255,8 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
     End Function
 
     ''' <summary>
-    ''' LoadMode is forced to Import_Data while the package loads. It is restored just before the
-    ''' normal return.
+    ''' LoadMode is forced to Import_Data while the package loads. It is restored on every path,
+    ''' and a file table opened for loading is finalized on every path.
     ''' </summary>
     Public Overloads Function LoadZip(fileStream As System.IO.Stream, ByVal efd As EddFormatDefinition) As Boolean
         Dim zFile As ZipFile = Nothing
@@ -273,6 +273,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         Dim remainingFiles As New List(Of ZipEntry)
         Dim dataFiles As New List(Of ZipEntry)
         Dim nonDataFiles As New List(Of ZipEntry)
+        Dim loadingTables As New List(Of EddTable)
         Try
             zFile = New ZipFile(fileStream)
             'look for data files
@@ -307,7 +308,9 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                         Dim TextEncoding As System.Text.Encoding = Nothing
                         ' Detecting the type consumes a stream, so a fresh input stream is opened
                         ' for the load.
-                        EarthSoft.EDP.IO.TextFile.GetFileType(New StreamReader(zFile.GetInputStream(remainingFiles(i)), System.Text.Encoding.Default), separator, delimiter, TextEncoding)
+                        Using typeReader As New StreamReader(zFile.GetInputStream(remainingFiles(i)), System.Text.Encoding.Default)
+                            EarthSoft.EDP.IO.TextFile.GetFileType(typeReader, separator, delimiter, TextEncoding)
+                        End Using
                         sr = New StreamReader(zFile.GetInputStream(remainingFiles(i)), TextEncoding)
                         ' VB "And" evaluates both sides, so every file is loaded even after one
                         ' fails.
@@ -377,6 +380,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                     ' Every table is opened for loading before attachments are processed. Each is
                     ' finalized at the end of its own pass.
                     edt.InitializeLoad()
+                    loadingTables.Add(edt)
                 Next 'edt
 
                 For Each ze In nonDataFiles
@@ -416,9 +420,9 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                     End If 'already file content loaded
 
                     edt.FinalizeLoad()
+                    loadingTables.Remove(edt)
                 Next
             End If 'original tables
-            efd.LoadMode = loadMode
             Return success
         Catch ex As EarthSoft.EDP.CancelLoadException
             ' A cancel is logged and the function returns False. Other errors are logged and
@@ -428,6 +432,10 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             CA_SDWIS_Lab_Analytical_Data_Handler._Log.Debug(ex.Message, ex)
             Throw ex
         Finally
+            efd.LoadMode = loadMode
+            For Each edt In loadingTables
+                edt.FinalizeLoad()
+            Next
             ' The zip is closed on every path.
             If zFile IsNot Nothing Then zFile.Close()
         End Try

@@ -41,6 +41,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             '**********************************************************
             '          CHEMS_RADS
             '**********************************************************
+            If ChemsRadsTab IsNot Nothing AndAlso ChemsRadsTab.Rows.Count > 0 Then
             With ChemsRadsTab
                 Dim i As Integer
                 For i = 0 To .Columns.Count - 1
@@ -68,8 +69,9 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
 
                 Dim hdr As DataRow = .Rows(0)
 
+                ' Row 0, the column names, is not data.
                 For Each row As DataRow In .Rows
-                    If IsEmptyrow(row) Then
+                    If row Is .Rows(0) OrElse IsEmptyrow(row) Then
                         Continue For
                     End If
 
@@ -119,11 +121,13 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                     End If
                 Next
             End With
+            End If
 
 
             '**********************************************************
             '          FileSection
             '**********************************************************
+            If FileSecTab IsNot Nothing AndAlso FileSecTab.Rows.Count > 0 Then
             With FileSecTab
                 Dim i As Integer
                 For i = 0 To .Columns.Count - 1
@@ -133,7 +137,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                 Next
 
                 For Each row As DataRow In .Rows
-                    If IsEmptyrow(row) Then
+                    If row Is .Rows(0) OrElse IsEmptyrow(row) Then
                         Continue For
                     End If
 
@@ -145,7 +149,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                         ' Unlike Chems_Rads, blank cells are copied here and then nulled.
                         If FileSecTab.Columns.Contains(col.ColumnName) AndAlso TypeOf col Is EddColumn Then
                             values(col.Ordinal) = row(col.ColumnName)
-                            HasInterestingData = HasInterestingData OrElse Not String.IsNullOrEmpty(values(col.Ordinal))
+                            HasInterestingData = HasInterestingData OrElse Not String.IsNullOrEmpty(values(col.Ordinal).ToString)
                             ' Check field requirements; set to NULL if necessary
                             If values(col.Ordinal) IsNot Nothing AndAlso TypeOf values(col.Ordinal) Is String AndAlso
                     String.IsNullOrEmpty(values(col.Ordinal)) Then
@@ -158,6 +162,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                     End If
                 Next
             End With
+            End If
 
             Me.Chems_Rads.FinalizeLoad()
             Me.FileSec.FinalizeLoad()

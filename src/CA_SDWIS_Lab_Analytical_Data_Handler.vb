@@ -81,27 +81,6 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
 
         _eddFormatDefinition.DataSetName = Path.GetFileNameWithoutExtension(_eddFormatDefinition.Filename)
 
-        'Populate the list of Negative Analytes 
-        Dim rvf_negative_analytesDaraRows As DataRow() = _eddFormatDefinition.package.Tables("dt_action_level_parameter").Select(String.Format("action_level_code='{0}' or action_level_code='{1}'", "CA_NegativeValue_Exception", "CA_Radionuclide_MDA95_Exception"))
-
-        ' param_code from rows of both action levels goes into myNegativeAnalytes, and the list
-        ' may hold duplicates. Methods are split by code, and rows with an empty analytic_method
-        ' add no method.
-        For Each analyte_row As DataRow In rvf_negative_analytesDaraRows
-
-            myNegativeAnalytes.Add(analyte_row("param_code").ToString())
-
-            If Equals(analyte_row("action_level_code").ToString(), "CA_NegativeValue_Exception") AndAlso Not String.IsNullOrEmpty(analyte_row("analytic_method").ToString()) Then
-                myNegativeAnalytesMethod.Add(analyte_row("analytic_method").ToString())
-            End If
-
-            'Save Analytes List for future use
-            If Equals(analyte_row("action_level_code").ToString(), "CA_Radionuclide_MDA95_Exception") AndAlso Not String.IsNullOrEmpty(analyte_row("analytic_method").ToString()) Then
-                mda95ExceptionList.Add(analyte_row("analytic_method").ToString())
-            End If
-
-        Next
-
         ' files and FileSec refer to the same "Files" table: one is used for the event handler,
         ' the other for EddColumn access.
         files = _eddFormatDefinition.Tables("Files")
@@ -137,6 +116,27 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         ' When neither the package nor the database supplied dt_action_level_parameter, no lookups
         ' are set and err46Analytes stays empty.
         If dbTables.Tables.Contains("dt_action_level_parameter") Then
+            'Populate the list of Negative Analytes 
+            Dim rvf_negative_analytesDaraRows As DataRow() = dbTables.Tables("dt_action_level_parameter").Select(String.Format("action_level_code='{0}' or action_level_code='{1}'", "CA_NegativeValue_Exception", "CA_Radionuclide_MDA95_Exception"))
+
+            ' param_code from rows of both action levels goes into myNegativeAnalytes, and the list
+            ' may hold duplicates. Methods are split by code, and rows with an empty analytic_method
+            ' add no method.
+            For Each analyte_row As DataRow In rvf_negative_analytesDaraRows
+
+                myNegativeAnalytes.Add(analyte_row("param_code").ToString())
+
+                If Equals(analyte_row("action_level_code").ToString(), "CA_NegativeValue_Exception") AndAlso Not String.IsNullOrEmpty(analyte_row("analytic_method").ToString()) Then
+                    myNegativeAnalytesMethod.Add(analyte_row("analytic_method").ToString())
+                End If
+
+                'Save Analytes List for future use
+                If Equals(analyte_row("action_level_code").ToString(), "CA_Radionuclide_MDA95_Exception") AndAlso Not String.IsNullOrEmpty(analyte_row("analytic_method").ToString()) Then
+                    mda95ExceptionList.Add(analyte_row("analytic_method").ToString())
+                End If
+
+            Next
+
             action_level_parametersDataView = New DataView(dbTables.Tables("dt_action_level_parameter"))
             ' Every column lookup below uses only rows with action_level_code
             ' 'CA_Analyte_Result_Unit'. Rows under other codes never widen the allowed values.

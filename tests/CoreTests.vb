@@ -68,6 +68,9 @@ Public Class CoreTests
         Dim rows = Load(efd.GetTable("Chems_Rads"), Sample("Reporting_Level=20", "Result=30"), Sample("Lab_Sample_ID=S2", "Reporting_Level=0.02", "Reporting_Level_Units=MG/L", "Result=30"))
         Assert.Contains("(warning) " & handler.ErrorMessage(EddErrors.ERR_44), rows(0).GetColumnError("Reporting_Level"))
         Assert.True(HasError(handler, rows(1), "Reporting_Level", EddErrors.ERR_44))
+        ' A cleared reporting level has no limit to exceed.
+        rows(1)("Reporting_Level") = DBNull.Value
+        Assert.False(HasError(handler, rows(1), "Reporting_Level", EddErrors.ERR_44))
         Dim uranium = Load(efd.GetTable("Chems_Rads"), Sample("Lab_Sample_ID=S3", "Analyte_Code=4006", "Analysis_Method_Code=EPA 908.1", "Result_Units=PCI/L", "Reporting_Level_Units=PCI/L", "Reporting_Level=3", "Result=5", "Radiological_Count_Error=0.1"))(0)
         Assert.Contains("(warning) " & handler.ErrorMessage(EddErrors.ERR_46), uranium.GetColumnError("Reporting_Level"))
     End Sub

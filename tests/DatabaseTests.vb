@@ -10,7 +10,7 @@ Public Class DatabaseTests
 
     Public Sub New()
         Execute(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "database.sql")),
-                "insert into dt_action_level_parameter values ('CA_Analyte_Result_Unit', '1005', 'EPA 200.8', 'UG/L', null, null), ('CA_Analyte_Result_Unit', 'C080', 'EPA 200.8', 'UG/L', null, null)",
+                "insert into dt_action_level_parameter values ('CA_Analyte_Result_Unit', '1005', 'EPA 200.8', 'UG/L', null, null), ('CA_Analyte_Result_Unit', 'C080', 'EPA 200.8', 'UG/L', null, null), ('CA_NegativeValue_Exception', '1005', null, null, null, null)",
                 "insert into dt_sdwis_lab_cert values ('LAB1', 1234, '2030-01-01'), ('LAB2', 5678, '2030-01-01')",
                 "insert into dt_sdwis_water_system values ('CA0001_001_001', 'CA0001', 'C'), ('CA0002_001_001', 'CA0002', 'NTNC'), ('CA0003_001_001', 'CA0003', 'C')",
                 "insert into dt_location values ('CA0003_001_001', 'R'), ('CA0001_001_001', 'A')",
@@ -21,8 +21,7 @@ Public Class DatabaseTests
                 "insert into rt_analyte values ('7440-38-2')", "insert into rt_analyte_var values ('7440-38-2', '1005')",
                 "insert into DT_SDWIS_LAB_SAMPLE values (41, 7, 'CA0001_001_001', 'B1')")
         Dim package = NewPackage()
-        ' AddDataHandlers reads the package's dt_action_level_parameter before anything else, so only
-        ' the certificates can come from the database.
+        ' The package's action levels are used; the certificates come from the database.
         package.Tables.Remove("dt_sdwis_lab_cert")
         package.Connection = New Connection(database, "user1")
         handler = NewHandler(efd, package)
@@ -54,6 +53,14 @@ Public Class DatabaseTests
         Assert.True(HasError(handler, other, "Analyte_Code", EddErrors.NotInLookup))
         Dim good = LoadOne(efd, "Lab_Sample_ID=F")
         Assert.False(good.HasErrors, String.Join("; ", good.GetColumnsInError.Select(Function(c) c.ColumnName & ": " & good.GetColumnError(c))))
+        ' A package without action levels: they come from the database, negative-value exceptions too.
+        Dim package = NewPackage()
+        package.Tables.Remove("dt_action_level_parameter")
+        package.Connection = efd.package.Connection
+        Dim fromDatabase As EddFormatDefinition = Nothing
+        Dim databaseHandler = NewHandler(fromDatabase, package)
+        Assert.True(HasError(databaseHandler, LoadOne(fromDatabase, "Analyte_Code=9999"), "Analyte_Code", EddErrors.NotInLookup))
+        Assert.False(HasError(databaseHandler, LoadOne(fromDatabase, "Lab_Sample_ID=B", "Result=-1"), "Result", EddErrors.ERR_60))
     End Sub
 
     <Fact>
@@ -79,19 +86,22 @@ Public Class DatabaseTests
         Dim other = LoadOne(efd, "Lab_Sample_ID=S2", "Analysis_Start_Date=")
         Assert.Equal(-1, handler.GetSampleId(other, target.Tables("dt_sample").NewRow))
         Assert.Equal(-1, handler.GetTestID(other, target.Tables("dt_test").NewRow))
+        Assert.Equal(-1, handler.GetTestID(LoadOne(efd, "Lab_Sample_ID=S3", "PS_Code=CA0009_001_001"), target.Tables("dt_test").NewRow))
         Assert.Equal("CA0001_001_001", handler.popHt(target)("1234_S1_20240110"))
     End Sub
 
     <Fact>
     Public Sub EuidsAreReusedOrReserved()
         Dim csv = database & ".csv"
-        File.WriteAllText(csv, Delimited(",", Sample("B_LAB_SAMPLE_NUM=B1"), Sample("Lab_Sample_ID=S2", "B_LAB_SAMPLE_NUM=B2")))
+        File.WriteAllText(csv, Delimited(",", Sample("B_LAB_SAMPLE_NUM=B1"), Sample("Lab_Sample_ID=S2", "B_LAB_SAMPLE_NUM=B2"), Sample("Lab_Sample_ID=S3", "PS_Code=CA0009_001_001")))
         Assert.True(handler.Open(csv, efd, "Chems_Rads"))
         Dim source = efd.GetTable("Chems_Rads")
         Dim target As New DataTable("DT_SDWIS_LAB_SAMPLE")
         Assert.Equal(41, handler.GetEuid(source.Rows(0), target.NewRow))
         Dim first = handler.GetEuid(source.Rows(1), target.NewRow)
         Assert.NotEqual(first, handler.GetEuid(source.Rows(1), target.NewRow))
+        ' A facility not in the database has no euid yet, so one is reserved.
+        Assert.True(handler.GetEuid(source.Rows(2), target.NewRow) > first)
     End Sub
 
     <Fact>
@@ -102,6 +112,10 @@ Public Class DatabaseTests
         Assert.Equal("RL_to_MCL", handler.SetApprovalCode(row))
         row("Reporting_Level") = "5"
         Assert.Equal("RL_to_DLR", handler.SetApprovalCode(row))
+        ' An analyte code without a mapping is looked up as it is.
+        row("Analyte_Code") = "7440-38-2"
+        Assert.Equal("RL_to_DLR", handler.SetApprovalCode(row))
+        row("Analyte_Code") = "1005"
         Assert.Equal("7440-38-2", handler.RemapAnalyteCode(row))
         Assert.Equal("CA_SDWIS", handler.RemapCode("Lab_ELAP_CertID", row, "lab_code", Nothing))
         Assert.True(handler.HasValue(row, " Result "))
@@ -121,6 +135,9 @@ Public Class DatabaseTests
         handler.ERR71(New DataColumnChangeEventArgs(row, row.Table.Columns("Collection_Date"), row("Collection_Date")))
         Assert.True(HasError(handler, row, "Collection_Date", EddErrors.ERR_107))
         row("Collection_Date") = "01/10/2024"
+        handler.ERR71(New DataColumnChangeEventArgs(row, row.Table.Columns("Collection_Date"), row("Collection_Date")))
+        Assert.False(HasError(handler, row, "Collection_Date", EddErrors.ERR_107))
+        row("Collection_Date") = DBNull.Value
         handler.ERR71(New DataColumnChangeEventArgs(row, row.Table.Columns("Collection_Date"), row("Collection_Date")))
         Assert.False(HasError(handler, row, "Collection_Date", EddErrors.ERR_107))
     End Sub

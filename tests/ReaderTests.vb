@@ -85,15 +85,19 @@ Public Class ReaderTests
     <Fact>
     Public Sub AbbreviatedWorkbook()
         Assert.True(handler.Open(Data("abbreviated.sdwis.xlsx"), efd))
-        ' Row 0 of each sheet, its #name headers, stays as a comment row.
-        Assert.True(Chems.IsCommentRow(Chems.Rows(0)))
-        Assert.Equal(3, Chems.Rows.Count)
-        Assert.Equal("S1", Chems.Rows(2)("Lab_Sample_ID"))
-        Assert.Equal("01/10/2024", Chems.Rows(2)("Collection_Date"))
+        ' Row 0 of each sheet, its #name headers, is not loaded.
+        Assert.Equal(2, Chems.Rows.Count)
+        Assert.Equal("S1", Chems.Rows(1)("Lab_Sample_ID"))
+        Assert.Equal("01/10/2024", Chems.Rows(1)("Collection_Date"))
         ' The sample row's empty cells stay null in the result rows under it, like its own.
-        Assert.Equal("", Chems.Rows(2).GetColumnError("Collection_Address"))
-        Assert.True(HasError(handler, Chems.Rows(2), "Result", EddErrors.ERR_1))
-        Assert.Equal("report.pdf", efd.GetTable("Files").Rows(1)("file_name"))
+        Assert.Equal("", Chems.Rows(1).GetColumnError("Collection_Address"))
+        Assert.True(HasError(handler, Chems.Rows(1), "Result", EddErrors.ERR_1))
+        Assert.Equal("report.pdf", efd.GetTable("Files").Rows(0)("file_name"))
+        ' One sheet with data is enough, and a blank cell in it stays null.
+        Dim filesOnly As EddFormatDefinition = Nothing
+        Assert.True(NewHandler(filesOnly).Open(Data("files.sdwis.xlsx"), filesOnly))
+        Assert.Equal(0, filesOnly.GetTable("Chems_Rads").Rows.Count)
+        Assert.True(filesOnly.GetTable("Files").Rows(0).IsNull("Water_System"))
     End Sub
 
     <Fact>
@@ -121,6 +125,9 @@ Public Class ReaderTests
             Assert.True(handler.OpenStream("lab.zip", stream, efd))
         End Using
         AssertPackageLoaded()
+        ' A stream that is no zip fails, and the load mode is restored all the same.
+        Assert.ThrowsAny(Of Exception)(Function() handler.OpenStream("lab.zip", New MemoryStream(pdf), efd))
+        Assert.Equal(EddFormatDefinition.EddLoadModes.Check_Data, efd.LoadMode)
     End Sub
 
     <Fact>

@@ -34,6 +34,13 @@ Public Class RuleTests
         Assert.True(HasError(handler, parent, "Collection_Date", EddErrors.ERR_27))
         Dim good = LoadOne(efd, "Lab_Sample_ID=D", "Composite_YN=Y", "Composite_Parent_YN=Y", "Composite_Parent_Sample_ID=D", "Composite_Sample_Date=01/10/2024")
         Assert.Equal("", good.GetColumnError("Composite_Parent_Sample_ID") & good.GetColumnError("Composite_Sample_Date"))
+        ' A composite child needs no result; its parent is checked against children whose cells are empty.
+        Dim composite = {"Composite_YN=Y", "Composite_Parent_Sample_ID=P2", "Composite_Sample_Date=01/10/2024"}
+        Dim group = Load(efd.GetTable("Chems_Rads"), Sample(composite.Concat({"Lab_Sample_ID=P2", "Composite_Parent_YN=Y"}).ToArray),
+                         Sample(composite.Concat({"Lab_Sample_ID=E", "Composite_Parent_YN=N", "Result=", "Result_Units=", "Sample_Type=", "PS_Code="}).ToArray))
+        Assert.False(HasError(handler, group(1), "Result", EddErrors.ERR08))
+        Assert.True(HasError(handler, group(0), "Sample_Type", EddErrors.ERR_33))
+        Assert.True(HasError(handler, group(0), "PS_Code", EddErrors.ERR_30))
     End Sub
 
     <Fact>
@@ -60,8 +67,12 @@ Public Class RuleTests
         Dim lessThan = LoadOne(efd, "Lab_Sample_ID=D", "Less_Than_Indicator=Y")
         Assert.True(HasError(handler, lessThan, "Result", EddErrors.ERR_35))
         Assert.True(HasError(handler, lessThan, "Less_Than_Indicator", EddErrors.ERR_15))
-        Assert.True(HasError(handler, LoadOne(efd, "Lab_Sample_ID=E", "Result=", "Result_Units="), "Less_Than_Indicator", EddErrors.ERR_36))
+        Dim noResult = LoadOne(efd, "Lab_Sample_ID=E", "Result=", "Result_Units=")
+        Assert.True(HasError(handler, noResult, "Less_Than_Indicator", EddErrors.ERR_36))
+        Assert.True(HasError(handler, noResult, "Result", EddErrors.ERR08))
         Assert.True(HasError(handler, LoadOne(efd, "Lab_Sample_ID=F", "Result=1,5"), "Result", EddErrors.ERR_59))
+        ' After a load, every number written with a comma is flagged, not only those of the numeric columns.
+        Assert.True(HasError(handler, LoadOne(efd, "Lab_Sample_ID=H", "Sample_Volume=1,000"), "Sample_Volume", EddErrors.ERR_59))
         Assert.True(HasError(handler, LoadOne(efd, "Lab_Sample_ID=G", "Result=-0.5"), "Result", EddErrors.ERR_60))
     End Sub
 
