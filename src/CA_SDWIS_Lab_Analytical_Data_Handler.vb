@@ -114,7 +114,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         Dim keycolValuePair As Dictionary(Of String, String)
 
         ' When neither the package nor the database supplied dt_action_level_parameter, no lookups
-        ' are set and err46Analytes stays empty.
+        ' are set and err46Analytes and the negative-value lists stay empty.
         If dbTables.Tables.Contains("dt_action_level_parameter") Then
             'Populate the list of Negative Analytes 
             Dim rvf_negative_analytesDaraRows As DataRow() = dbTables.Tables("dt_action_level_parameter").Select(String.Format("action_level_code='{0}' or action_level_code='{1}'", "CA_NegativeValue_Exception", "CA_Radionuclide_MDA95_Exception"))
