@@ -24,24 +24,24 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             Dim FirstDate As Object = CombineDate(e.Row, "Analysis_Start_Date", "Analysis_Start_Time")
             Dim SecondDate As Object = CombineDate(e.Row, "Analysis_Complete_Date", "Analysis_Complete_Time")
             If (Not FirstDate Is Nothing AndAlso TypeOf FirstDate Is Date AndAlso FirstDate < tempDate) Then
-                AddError(e.Row, e.Row.Table.Columns("Analysis_Start_Date"), 34)
-                AddError(e.Row, e.Row.Table.Columns("Analysis_Start_Time"), 34)
+                AddError(e.Row, e.Row.Table.Columns("Analysis_Start_Date"), EddErrors.ERR_34)
+                AddError(e.Row, e.Row.Table.Columns("Analysis_Start_Time"), EddErrors.ERR_34)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("Analysis_Start_Date"), 34)
-                RemoveError(e.Row, e.Row.Table.Columns("Analysis_Start_Time"), 34)
+                RemoveError(e.Row, e.Row.Table.Columns("Analysis_Start_Date"), EddErrors.ERR_34)
+                RemoveError(e.Row, e.Row.Table.Columns("Analysis_Start_Time"), EddErrors.ERR_34)
             End If
             If (Not SecondDate Is Nothing AndAlso TypeOf SecondDate Is Date AndAlso SecondDate < tempDate) Then
-                AddError(e.Row, e.Row.Table.Columns("Analysis_Complete_Date"), 34)
-                AddError(e.Row, e.Row.Table.Columns("Analysis_Complete_Time"), 34)
+                AddError(e.Row, e.Row.Table.Columns("Analysis_Complete_Date"), EddErrors.ERR_34)
+                AddError(e.Row, e.Row.Table.Columns("Analysis_Complete_Time"), EddErrors.ERR_34)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("Analysis_Complete_Date"), 34)
-                RemoveError(e.Row, e.Row.Table.Columns("Analysis_Complete_Time"), 34)
+                RemoveError(e.Row, e.Row.Table.Columns("Analysis_Complete_Date"), EddErrors.ERR_34)
+                RemoveError(e.Row, e.Row.Table.Columns("Analysis_Complete_Time"), EddErrors.ERR_34)
             End If
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("Analysis_Start_Date"), 34)
-            RemoveError(e.Row, e.Row.Table.Columns("Analysis_Start_Time"), 34)
-            RemoveError(e.Row, e.Row.Table.Columns("Analysis_Complete_Date"), 34)
-            RemoveError(e.Row, e.Row.Table.Columns("Analysis_Complete_Time"), 34)
+            RemoveError(e.Row, e.Row.Table.Columns("Analysis_Start_Date"), EddErrors.ERR_34)
+            RemoveError(e.Row, e.Row.Table.Columns("Analysis_Start_Time"), EddErrors.ERR_34)
+            RemoveError(e.Row, e.Row.Table.Columns("Analysis_Complete_Date"), EddErrors.ERR_34)
+            RemoveError(e.Row, e.Row.Table.Columns("Analysis_Complete_Time"), EddErrors.ERR_34)
         End If
     End Sub
 
@@ -50,9 +50,9 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         ' A reported Result with units must carry a Less_Than_Indicator of "N". The check is
         ' case-insensitive, and if any of the three fields is empty the error is cleared.
         If Not dr.IsNull("Result") AndAlso Not dr.IsNull("Result_Units") AndAlso Not dr.IsNull("Less_Than_Indicator") AndAlso dr("Less_Than_Indicator").ToString.ToUpperInvariant <> "N" Then
-            AddError(e.Row, e.Row.Table.Columns("Less_Than_Indicator"), 15)
+            AddError(e.Row, e.Row.Table.Columns("Less_Than_Indicator"), EddErrors.ERR_15)
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("Less_Than_Indicator"), 15)
+            RemoveError(e.Row, e.Row.Table.Columns("Less_Than_Indicator"), EddErrors.ERR_15)
         End If
     End Sub
 
@@ -61,18 +61,18 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         ' With "Y", Result and Result_Units must both be empty. Each cell is flagged on its own.
         If dr("Less_Than_Indicator").ToString.ToUpperInvariant = "Y" Then
             If Not dr.IsNull("Result") Then
-                AddError(e.Row, e.Row.Table.Columns("Result"), 35)
+                AddError(e.Row, e.Row.Table.Columns("Result"), EddErrors.ERR_35)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("Result"), 35)
+                RemoveError(e.Row, e.Row.Table.Columns("Result"), EddErrors.ERR_35)
             End If
             If Not dr.IsNull("Result_Units") Then
-                AddError(e.Row, e.Row.Table.Columns("Result_Units"), 35)
+                AddError(e.Row, e.Row.Table.Columns("Result_Units"), EddErrors.ERR_35)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("Result_Units"), 35)
+                RemoveError(e.Row, e.Row.Table.Columns("Result_Units"), EddErrors.ERR_35)
             End If
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("Result"), 35)
-            RemoveError(e.Row, e.Row.Table.Columns("Result_Units"), 35)
+            RemoveError(e.Row, e.Row.Table.Columns("Result"), EddErrors.ERR_35)
+            RemoveError(e.Row, e.Row.Table.Columns("Result_Units"), EddErrors.ERR_35)
         End If
     End Sub
 
@@ -80,9 +80,9 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         Dim dr As DataRow = e.Row
         ' An empty indicator reads as "" and so counts as not "Y".
         If dr.IsNull("Result") AndAlso dr.IsNull("Result_Units") AndAlso dr("Less_Than_Indicator").ToString.ToUpperInvariant <> "Y" Then
-            AddError(e.Row, e.Row.Table.Columns("Less_Than_Indicator"), 36)
+            AddError(e.Row, e.Row.Table.Columns("Less_Than_Indicator"), EddErrors.ERR_36)
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("Less_Than_Indicator"), 36)
+            RemoveError(e.Row, e.Row.Table.Columns("Less_Than_Indicator"), EddErrors.ERR_36)
         End If
     End Sub
 
@@ -94,12 +94,12 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         ' key.
         If Not dr.IsNull("Lab_ELAP_CertID") AndAlso Int32.TryParse(dr("Lab_ELAP_CertID").ToString, tempcertid) = True Then
             If cert_num.Rows.Find(tempcertid) Is Nothing Then
-                AddError(e.Row, e.Row.Table.Columns("Lab_ELAP_CertID"), 37)
+                AddError(e.Row, e.Row.Table.Columns("Lab_ELAP_CertID"), EddErrors.ERR_37)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("Lab_ELAP_CertID"), 37)
+                RemoveError(e.Row, e.Row.Table.Columns("Lab_ELAP_CertID"), EddErrors.ERR_37)
             End If
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("Lab_ELAP_CertID"), 37)
+            RemoveError(e.Row, e.Row.Table.Columns("Lab_ELAP_CertID"), EddErrors.ERR_37)
         End If
     End Sub
 
@@ -118,7 +118,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                 ' PS_Code flags this row with error 38 and stops the scan.
                 If Not filteredDtRow("PS_Code").ToString.ToLowerInvariant = psCode Then
 
-                    AddError(e.Row, e.Row.Table.Columns("Lab_Sample_ID"), 38)
+                    AddError(e.Row, e.Row.Table.Columns("Lab_Sample_ID"), EddErrors.ERR_38)
 
                     err40LineList.Add(filteredDtRow("line"))
                     UpdateCells_ERR40 = True
@@ -127,7 +127,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                 Else
                     ' A matching row now agrees with this one, so its own error 38 is cleared. Its
                     ' line is recorded so the grid repaints it.
-                    RemoveError(filteredDtRow, filteredDtRow.Table.Columns("Lab_Sample_ID"), 38)
+                    RemoveError(filteredDtRow, filteredDtRow.Table.Columns("Lab_Sample_ID"), EddErrors.ERR_38)
                     If Not err40LineList.Contains(filteredDtRow("line")) Then
                         err40LineList.Add(filteredDtRow("line"))
                     End If
@@ -135,9 +135,9 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                 End If
             Next
             ' Reached only when no other row uses this sample ID with a different PS_Code.
-            RemoveError(e.Row, e.Row.Table.Columns("Lab_Sample_ID"), 38)
+            RemoveError(e.Row, e.Row.Table.Columns("Lab_Sample_ID"), EddErrors.ERR_38)
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("Lab_Sample_ID"), 38)
+            RemoveError(e.Row, e.Row.Table.Columns("Lab_Sample_ID"), EddErrors.ERR_38)
         End If
 
     End Sub
@@ -166,7 +166,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         Dim dr As DataRow = e.Row
         ' Multi-table EDDs and comment rows are exempt from this check.
         If _isEDP OrElse _eddFormatDefinition.IsCommentRow(e.Row) Then
-            RemoveError(e.Row, e.Row.Table.Columns("Lab_ELAP_CertID"), 39)
+            RemoveError(e.Row, e.Row.Table.Columns("Lab_ELAP_CertID"), EddErrors.ERR_39)
             Exit Sub
         End If
         If Not dr.IsNull("Lab_ELAP_CertID") Then
@@ -175,20 +175,20 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             ' missing lookup table or a non-integer ID is an error.
             If dbTables.Tables.Contains("dt_sdwis_lab_cert") AndAlso Int32.TryParse(dr("Lab_ELAP_CertID").ToString, tempcertid) = True Then
                 If tempcertid <> clientCode Then
-                    AddError(e.Row, e.Row.Table.Columns("Lab_ELAP_CertID"), 39)
+                    AddError(e.Row, e.Row.Table.Columns("Lab_ELAP_CertID"), EddErrors.ERR_39)
                 Else
                     Dim certDr() As System.Data.DataRow = dbTables.Tables("dt_sdwis_lab_cert").Select(String.Format("certificate_num={0}", tempcertid))
                     If certDr.Length > 0 Then
-                        RemoveError(e.Row, e.Row.Table.Columns("Lab_ELAP_CertID"), 39)
+                        RemoveError(e.Row, e.Row.Table.Columns("Lab_ELAP_CertID"), EddErrors.ERR_39)
                     Else
-                        AddError(e.Row, e.Row.Table.Columns("Lab_ELAP_CertID"), 39)
+                        AddError(e.Row, e.Row.Table.Columns("Lab_ELAP_CertID"), EddErrors.ERR_39)
                     End If
                 End If
             Else
-                AddError(e.Row, e.Row.Table.Columns("Lab_ELAP_CertID"), 39)
+                AddError(e.Row, e.Row.Table.Columns("Lab_ELAP_CertID"), EddErrors.ERR_39)
             End If
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("Lab_ELAP_CertID"), 39)
+            RemoveError(e.Row, e.Row.Table.Columns("Lab_ELAP_CertID"), EddErrors.ERR_39)
         End If
     End Sub
 
@@ -200,9 +200,9 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             Not dr.IsNull("Analyte_Code") AndAlso Not dr.IsNull("Reporting_Level_Units") AndAlso Not _
             _eddFormatDefinition.IsCommentRow(e.Row) AndAlso dbTables.Tables("dt_action_level_parameter").Select(String.Format("param_code = '{0}' and unit = '{1}' and action_level_code = 'CA_Analyte_Result_Unit' ", _
             dr("Analyte_Code").ToString.Replace("'", "''"), dr("Reporting_Level_Units").ToString.Replace("'", "''"))).Length = 0 Then
-            AddError(e.Row, e.Row.Table.Columns("Reporting_Level_Units"), 40)
+            AddError(e.Row, e.Row.Table.Columns("Reporting_Level_Units"), EddErrors.ERR_40)
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level_Units"), 40)
+            RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level_Units"), EddErrors.ERR_40)
         End If
     End Sub
 
@@ -214,9 +214,9 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             Not dr.IsNull("PS_Code") AndAlso dr("Analyte_Code").ToString.ToUpperInvariant = "C080" AndAlso Not _
             _eddFormatDefinition.IsCommentRow(e.Row) AndAlso dbTables.Tables("dt_sdwis_water_system").Select(String.Format("equis_sys_loc_code = '{0}' and ws_ws_federal_type = 'NTNC'", _
             dr("PS_Code").ToString.Replace("'", "''"))).Length = 0 Then
-            AddError(e.Row, e.Row.Table.Columns("Analyte_Code"), 42)
+            AddError(e.Row, e.Row.Table.Columns("Analyte_Code"), EddErrors.ERR_42)
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("Analyte_Code"), 42)
+            RemoveError(e.Row, e.Row.Table.Columns("Analyte_Code"), EddErrors.ERR_42)
         End If
     End Sub
 
@@ -224,9 +224,9 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
 
         Dim dr As DataRow = e.Row
         If Not dr.IsNull("PS_Code") AndAlso Not _eddFormatDefinition.IsCommentRow(e.Row) AndAlso IsInactiveCode(dr("PS_Code").ToString, e.Column) Then
-            AddError(e.Row, e.Row.Table.Columns("PS_Code"), 43)
+            AddError(e.Row, e.Row.Table.Columns("PS_Code"), EddErrors.ERR_43)
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("PS_Code"), 43)
+            RemoveError(e.Row, e.Row.Table.Columns("PS_Code"), EddErrors.ERR_43)
         End If
 
     End Sub
@@ -253,9 +253,9 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         Dim dr As DataRow = e.Row
         ' err46Analytes is matched against the uppercased code, so its entries must be uppercase.
         If Not dr.IsNull("Analyte_Code") AndAlso dr.IsNull("Reporting_Level") AndAlso dr("Less_Than_Indicator").ToString.ToUpperInvariant = "Y" AndAlso err46Analytes.Contains(dr("Analyte_Code").ToString.ToUpperInvariant) AndAlso Not _eddFormatDefinition.IsCommentRow(e.Row) Then
-            AddError(e.Row, e.Row.Table.Columns("Reporting_Level"), 106)
+            AddError(e.Row, e.Row.Table.Columns("Reporting_Level"), EddErrors.ERR_106)
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level"), 106)
+            RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level"), EddErrors.ERR_106)
         End If
     End Sub
 
@@ -275,17 +275,17 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             If myDataView(firstIndex).Row(1).ToString = myDataView(rowIndex).Row(1).ToString Then
                 For Each col As Integer In _error58ColumnsCheck
                     If myDataView(firstIndex).Row.IsNull(col) AndAlso Not myDataView(rowIndex).Row.IsNull(col) Then
-                        AddError(myDataView(rowIndex).Row, myDataView.Table.Columns(col), 58)
+                        AddError(myDataView(rowIndex).Row, myDataView.Table.Columns(col), EddErrors.ERR_58)
                     ElseIf Not myDataView(firstIndex).Row.IsNull(col) AndAlso myDataView(rowIndex).Row.IsNull(col) Then
-                        AddError(myDataView(rowIndex).Row, myDataView.Table.Columns(col), 58)
+                        AddError(myDataView(rowIndex).Row, myDataView.Table.Columns(col), EddErrors.ERR_58)
                     ElseIf myDataView(firstIndex).Row(col).ToString = myDataView(rowIndex).Row(col).ToString Then
-                        RemoveError(myDataView(rowIndex).Row, myDataView.Table.Columns(col), 58)
+                        RemoveError(myDataView(rowIndex).Row, myDataView.Table.Columns(col), EddErrors.ERR_58)
                     ElseIf (col = 6 OrElse col = 9 OrElse col = 13 OrElse col = 16) AndAlso DateTime.TryParse(myDataView(firstIndex).Row(col).ToString, firstDate) AndAlso DateTime.TryParse(myDataView(rowIndex).Row(col).ToString, secondDate) AndAlso DateTime.Compare(firstDate, secondDate) = 0 Then
-                        RemoveError(myDataView(rowIndex).Row, myDataView.Table.Columns(col), 58)
+                        RemoveError(myDataView(rowIndex).Row, myDataView.Table.Columns(col), EddErrors.ERR_58)
                     ElseIf col = 7 AndAlso DateTime.TryParse(myDataView(firstIndex).Row(col).ToString, firstTime) AndAlso DateTime.TryParse(myDataView(rowIndex).Row(col).ToString, secondTime) AndAlso firstTime.TimeOfDay = secondTime.TimeOfDay Then
-                        RemoveError(myDataView(rowIndex).Row, myDataView.Table.Columns(col), 58)
+                        RemoveError(myDataView(rowIndex).Row, myDataView.Table.Columns(col), EddErrors.ERR_58)
                     Else
-                        AddError(myDataView(rowIndex).Row, myDataView.Table.Columns(col), 58)
+                        AddError(myDataView(rowIndex).Row, myDataView.Table.Columns(col), EddErrors.ERR_58)
                     End If
                 Next
             Else
@@ -303,9 +303,9 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             If value(charIndex) = "," Then hasComma = True
         Next
         If hasComma Then
-            AddError(e.Row, e.Column, 59)
+            AddError(e.Row, e.Column, EddErrors.ERR_59)
         Else
-            RemoveError(e.Row, e.Column, 59)
+            RemoveError(e.Row, e.Column, EddErrors.ERR_59)
         End If
     End Sub
 
@@ -317,13 +317,13 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         ' myNegativeAnalytesMethod. Other analytes depend on myNegativeAnalytes. The "4006"
         ' comparison is exact and case-sensitive.
         If number < 0 AndAlso Object.Equals(e.Row("analyte_code").ToString, "4006") AndAlso myNegativeAnalytesMethod.Contains(e.Row("Analysis_Method_Code")) Then
-            RemoveError(e.Row, e.Column, 60)
+            RemoveError(e.Row, e.Column, EddErrors.ERR_60)
         ElseIf number < 0 AndAlso Object.Equals(e.Row("analyte_code").ToString, "4006") AndAlso Not myNegativeAnalytesMethod.Contains(e.Row("Analysis_Method_Code")) Then
-            AddError(e.Row, e.Column, 60)
+            AddError(e.Row, e.Column, EddErrors.ERR_60)
         ElseIf number < 0 AndAlso Not myNegativeAnalytes.Contains(e.Row("analyte_code")) Then
-            AddError(e.Row, e.Column, 60)
+            AddError(e.Row, e.Column, EddErrors.ERR_60)
         Else
-            RemoveError(e.Row, e.Column, 60)
+            RemoveError(e.Row, e.Column, EddErrors.ERR_60)
         End If
     End Sub
 
@@ -353,12 +353,12 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                 ' myHash maps a concatenated sample code to its PS_Code. The same code with a
                 ' different PS_Code is error 47, and the comparison is case-sensitive.
                 If myHash.ContainsKey(sscode) AndAlso Not String.Equals(myHash(sscode).ToString, dr("PS_Code").ToString) Then
-                    AddError(e.Row, e.Row.Table.Columns("PS_Code"), 47)
+                    AddError(e.Row, e.Row.Table.Columns("PS_Code"), EddErrors.ERR_47)
                 Else
-                    RemoveError(e.Row, e.Row.Table.Columns("PS_Code"), 47)
+                    RemoveError(e.Row, e.Row.Table.Columns("PS_Code"), EddErrors.ERR_47)
                 End If
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("PS_Code"), 47)
+                RemoveError(e.Row, e.Row.Table.Columns("PS_Code"), EddErrors.ERR_47)
             End If
         End If
     End Sub
@@ -423,7 +423,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         If afDataRow(0).ToString.Contains("#") Then Exit Function
         ' An empty or unreadable collection date has no year to compare, so it clears error 107.
         If Not DateTime.TryParse(afDataRow("Collection_Date").ToString, Nothing) Then
-            RemoveError(e.Row, e.Row.Table.Columns("Collection_Date"), 107)
+            RemoveError(e.Row, e.Row.Table.Columns("Collection_Date"), EddErrors.ERR_107)
             Exit Function
         End If
 
@@ -451,15 +451,15 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             ' This fires when the analyte also matches, or when the lab cert ID equals the first
             ' four characters of sys_sample_code.
             If sampleName = dt_sampleName AndAlso sysLocCode = dt_sysLocCode AndAlso casnRN = dt_casnRN AndAlso year = dt_year AndAlso month_and_day <> dt_month_and_day Then
-                AddError(e.Row, e.Row.Table.Columns("Collection_Date"), 107)
+                AddError(e.Row, e.Row.Table.Columns("Collection_Date"), EddErrors.ERR_107)
                 Exit For
             ElseIf sampleName = dt_sampleName AndAlso sysLocCode = dt_sysLocCode AndAlso year = dt_year AndAlso month_and_day <> dt_month_and_day AndAlso lab_cert_id = dt_sys_sample_code Then
-                AddError(e.Row, e.Row.Table.Columns("Collection_Date"), 107)
+                AddError(e.Row, e.Row.Table.Columns("Collection_Date"), EddErrors.ERR_107)
                 Exit For
             Else
                 ' Each non-matching row clears the error. The first match sets it and exits, so a
                 ' match anywhere leaves the error in place.
-                RemoveError(e.Row, e.Row.Table.Columns("Collection_Date"), 107)
+                RemoveError(e.Row, e.Row.Table.Columns("Collection_Date"), EddErrors.ERR_107)
             End If
 
         Next
@@ -472,9 +472,9 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         'Error Code: "Sample ID must be DST_LCR with analyte code 1022 or 1030"
         If e.Row.Item("PS_Code").ToString.EndsWith("DST_LCR") AndAlso _
             e.Row.Item("Analyte_Code") <> "1022" AndAlso e.Row.Item("Analyte_Code") <> "1030" Then
-            AddError(e.Row, e.Row.Table.Columns("PS_Code"), 108)
+            AddError(e.Row, e.Row.Table.Columns("PS_Code"), EddErrors.ERR_108)
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("PS_Code"), 108)
+            RemoveError(e.Row, e.Row.Table.Columns("PS_Code"), EddErrors.ERR_108)
         End If
     End Sub
 

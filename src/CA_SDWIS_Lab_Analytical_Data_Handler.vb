@@ -64,9 +64,8 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
     Public Sub New()
         MyBase.New()
 
-        ' 1.GetType is Int32 and "STRING".GetType is String.
-        dbFacilities.Columns.Add("facility_id", 1.GetType)
-        dbFacilities.Columns.Add("facility_code", "STRING".GetType)
+        dbFacilities.Columns.Add("facility_id", GetType(Integer))
+        dbFacilities.Columns.Add("facility_code", GetType(String))
         dbFacilities.PrimaryKey = {dbFacilities.Columns("facility_code")}
 
     End Sub
@@ -426,7 +425,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
 
     ''' <summary>
     ''' ERR_44, ERR_45 and ERR_46 are the three warning messages. Each new EddError has their status
-    ''' set to the ErrorStatus value 0 as it is assigned.
+    ''' set to Warning as it is assigned.
     ''' </summary>
     Public Overrides Property Err As EddError
         Get
@@ -434,9 +433,9 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         End Get
         Set(value As EddError)
             _Err = value
-            _Err.SetStatus(EddErrors.ERR_44, CType(0, EddError.ErrorStatus))
-            _Err.SetStatus(EddErrors.ERR_45, CType(0, EddError.ErrorStatus))
-            _Err.SetStatus(EddErrors.ERR_46, CType(0, EddError.ErrorStatus))
+            _Err.SetStatus(EddErrors.ERR_44, EddError.ErrorStatus.Warning)
+            _Err.SetStatus(EddErrors.ERR_45, EddError.ErrorStatus.Warning)
+            _Err.SetStatus(EddErrors.ERR_46, EddError.ErrorStatus.Warning)
         End Set
     End Property
 
