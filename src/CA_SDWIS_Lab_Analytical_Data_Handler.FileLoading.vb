@@ -212,11 +212,11 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                             End If
                         End If
                         ' An empty field takes the column's default value when one is defined.
-                        If row(c) Is DBNull.Value AndAlso Not DirectCast(theTable, DataTable).Columns(c).DefaultValue Is DBNull.Value Then
-                            row(c) = DirectCast(theTable, DataTable).Columns(c).DefaultValue
+                        If row(c) Is DBNull.Value AndAlso Not theTable.Columns(c).DefaultValue Is DBNull.Value Then
+                            row(c) = theTable.Columns(c).DefaultValue
                         End If
                     Next c
-                    DirectCast(theTable, DataTable).Rows.Add(row)
+                    theTable.Rows.Add(row)
                 End If 'if length>0
             End While
             streamReader.Close()
@@ -294,7 +294,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             Next ze
 
             'look for files with embedded data separators in their definitions
-            For Each edt In DirectCast(efd, DataSet).Tables
+            For Each edt In efd.Tables
                 ' Runs backwards because matched entries are removed inside the loop.
                 For i As Integer = remainingFiles.Count - 1 To 0 Step -1
                     ' Case-insensitive substring match on "<table>.". For example, both

@@ -348,7 +348,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             Dim standardUnit As String = dRow("Reporting_Level_Units").ToString
             ' Analyte codes in the EDD are SDWIS codes. They are mapped to a CAS number through
             ' rt_analyte_var, and the first mapping found is used for every lookup below.
-            Dim analyteVarRows As DataRow() = CType(_eddFormatDefinition.package, DataSet).Tables("rt_analyte_var").Select(String.Format("cas_rn_var = '{0}' and var_system = '{1}'", dRow("Analyte_Code").ToString.Replace("'", "''"), "SDWIS_Analyte_Code"))
+            Dim analyteVarRows As DataRow() = _eddFormatDefinition.package.Tables("rt_analyte_var").Select(String.Format("cas_rn_var = '{0}' and var_system = '{1}'", dRow("Analyte_Code").ToString.Replace("'", "''"), "SDWIS_Analyte_Code"))
             If analyteVarRows.Length > 0 Then
                 Dim lookupRow As DataRow = GetParamRow(analyteVarRows(0)("cas_rn").ToString, dRow("Analysis_Method_Code").ToString, "SDWA MCL")
                 Dim lookupRow2 As DataRow = GetParamRow(analyteVarRows(0)("cas_rn").ToString, dRow("Analysis_Method_Code").ToString, "SDWIS 2ND MCL")
@@ -362,7 +362,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                     ' Case 2
                     ' if Reporting_Level <= Action_Level and > the warning level, then error ERR45 is assigned.
                     If standardUnit <> lookupRowSDWAWarning("unit").ToString Then
-                        Dim convFactorRows As DataRow() = CType(_eddFormatDefinition.package, DataSet).Tables("rt_unit_conversion_factor").Select(String.Format("reported_unit='{0}' and target_unit='{1}'", standardUnit.Replace("'", "''"), lookupRowSDWAWarning("unit").ToString.Replace("'", "''")))
+                        Dim convFactorRows As DataRow() = _eddFormatDefinition.package.Tables("rt_unit_conversion_factor").Select(String.Format("reported_unit='{0}' and target_unit='{1}'", standardUnit.Replace("'", "''"), lookupRowSDWAWarning("unit").ToString.Replace("'", "''")))
                         If convFactorRows.Length > 0 Then
                             Dim convFactor As Double = Double.Parse(convFactorRows(0)("conversion_factor").ToString)
                             rdl *= convFactor
@@ -389,7 +389,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                     '****** If "yes", then ERR44. If "no", then presuming check will have passed.
                     '****** So, ERR44 is safe to use now even though name would suggest otherwise
                     If standardUnit <> lookupRow("unit").ToString Then
-                        Dim convFactorRows As DataRow() = CType(_eddFormatDefinition.package, DataSet).Tables("rt_unit_conversion_factor").Select(String.Format("reported_unit='{0}' and target_unit='{1}'", standardUnit.Replace("'", "''"), lookupRow("unit").ToString.Replace("'", "''")))
+                        Dim convFactorRows As DataRow() = _eddFormatDefinition.package.Tables("rt_unit_conversion_factor").Select(String.Format("reported_unit='{0}' and target_unit='{1}'", standardUnit.Replace("'", "''"), lookupRow("unit").ToString.Replace("'", "''")))
                         If convFactorRows.Length > 0 Then
                             Dim convFactor As Double = Double.Parse(convFactorRows(0)("conversion_factor").ToString)
                             rdl *= convFactor
@@ -404,7 +404,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                     End If
                 ElseIf lookupRow2 IsNot Nothing Then
                     If standardUnit <> lookupRow2("unit").ToString Then
-                        Dim convFactorRows As DataRow() = CType(_eddFormatDefinition.package, DataSet).Tables("rt_unit_conversion_factor").Select(String.Format("reported_unit='{0}' and target_unit='{1}'", standardUnit.Replace("'", "''"), lookupRow2("unit").ToString.Replace("'", "''")))
+                        Dim convFactorRows As DataRow() = _eddFormatDefinition.package.Tables("rt_unit_conversion_factor").Select(String.Format("reported_unit='{0}' and target_unit='{1}'", standardUnit.Replace("'", "''"), lookupRow2("unit").ToString.Replace("'", "''")))
                         If convFactorRows.Length > 0 Then
                             Dim convFactor As Double = Double.Parse(convFactorRows(0)("conversion_factor").ToString)
                             rdl *= convFactor

@@ -30,14 +30,14 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                 (Not row.IsNull("Analysis_Method_Code")) AndAlso
                 (Not _eddFormatDefinition.IsCommentRow(e.Row)) Then
                 Dim reportedUnit = row("Reporting_Level_Units").ToString
-                Dim analyte As DataRow() = CType(_eddFormatDefinition.package, DataSet).Tables("rt_analyte_var").Select(
+                Dim analyte As DataRow() = _eddFormatDefinition.package.Tables("rt_analyte_var").Select(
                     $"cas_rn_var = '{row("Analyte_Code").ToString.Replace("'", "''")}' and var_system = 'SDWIS_Analyte_Code'")
                 If analyte.Length > 0 Then
                     Dim analyte_row As DataRow = GetParamRow(analyte(0)("cas_rn").ToString, row("Analysis_Method_Code").ToString, "DLR")
                     If Not analyte_row Is Nothing Then
                         If (reportedUnit <> analyte_row("unit").ToString) Then
 
-                            Dim Rt_Unit_Cf() As DataRow = CType(_eddFormatDefinition.package, DataSet).Tables("rt_unit_conversion_factor").Select($"reported_unit='{reportedUnit.Replace("'", "''")}' and target_unit='{analyte_row("unit").ToString.Replace("'", "''")}'")
+                            Dim Rt_Unit_Cf() As DataRow = _eddFormatDefinition.package.Tables("rt_unit_conversion_factor").Select($"reported_unit='{reportedUnit.Replace("'", "''")}' and target_unit='{analyte_row("unit").ToString.Replace("'", "''")}'")
                             If Rt_Unit_Cf.Length > 0 Then
                                 Dim cf As Double = Double.Parse(Rt_Unit_Cf(0)("conversion_factor").ToString)
                                 reportingLevelDecimal = CDec(reportingLevelDecimal * cf)

@@ -316,9 +316,9 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         ' For analyte 4006, a negative result depends on the analysis method being in
         ' myNegativeAnalytesMethod. Other analytes depend on myNegativeAnalytes. The "4006"
         ' comparison is exact and case-sensitive.
-        If number < 0 AndAlso Object.Equals(e.Row("analyte_code").ToString, "4006") AndAlso myNegativeAnalytesMethod.Contains(e.Row("Analysis_Method_Code")) Then
+        If number < 0 AndAlso e.Row("analyte_code").ToString = "4006" AndAlso myNegativeAnalytesMethod.Contains(e.Row("Analysis_Method_Code")) Then
             RemoveError(e.Row, e.Column, EddErrors.ERR_60)
-        ElseIf number < 0 AndAlso Object.Equals(e.Row("analyte_code").ToString, "4006") AndAlso Not myNegativeAnalytesMethod.Contains(e.Row("Analysis_Method_Code")) Then
+        ElseIf number < 0 AndAlso e.Row("analyte_code").ToString = "4006" AndAlso Not myNegativeAnalytesMethod.Contains(e.Row("Analysis_Method_Code")) Then
             AddError(e.Row, e.Column, EddErrors.ERR_60)
         ElseIf number < 0 AndAlso Not myNegativeAnalytes.Contains(e.Row("analyte_code")) Then
             AddError(e.Row, e.Column, EddErrors.ERR_60)

@@ -125,12 +125,12 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
 
                 myNegativeAnalytes.Add(analyte_row("param_code").ToString())
 
-                If Equals(analyte_row("action_level_code").ToString(), "CA_NegativeValue_Exception") AndAlso Not String.IsNullOrEmpty(analyte_row("analytic_method").ToString()) Then
+                If analyte_row("action_level_code").ToString() = "CA_NegativeValue_Exception" AndAlso Not String.IsNullOrEmpty(analyte_row("analytic_method").ToString()) Then
                     myNegativeAnalytesMethod.Add(analyte_row("analytic_method").ToString())
                 End If
 
                 'Save Analytes List for future use
-                If Equals(analyte_row("action_level_code").ToString(), "CA_Radionuclide_MDA95_Exception") AndAlso Not String.IsNullOrEmpty(analyte_row("analytic_method").ToString()) Then
+                If analyte_row("action_level_code").ToString() = "CA_Radionuclide_MDA95_Exception" AndAlso Not String.IsNullOrEmpty(analyte_row("analytic_method").ToString()) Then
                     mda95ExceptionList.Add(analyte_row("analytic_method").ToString())
                 End If
 
