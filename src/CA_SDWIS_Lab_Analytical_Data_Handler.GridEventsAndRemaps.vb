@@ -223,7 +223,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         End With
     End Function
 
-    Private _batchIndex As Int32
+    Private _cachedTestId As Int32
     Private _alternateKey As SDWISTestAlternateKey
 
     Public Function GetTestID(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As Int32
@@ -250,14 +250,14 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             Dim oldFilter As String = dv.RowFilter
             dv.RowFilter = fd.ToString
             If dv.Count > 0 Then
-                _batchIndex = dv(0)!test_id
+                _cachedTestId = dv(0)!test_id
             Else
-                _batchIndex = -1
+                _cachedTestId = -1
             End If
             ' Restores the shared dt_test DefaultView filter after the search.
             dv.RowFilter = oldFilter
         End If
-        Return _batchIndex
+        Return _cachedTestId
 
     End Function
 

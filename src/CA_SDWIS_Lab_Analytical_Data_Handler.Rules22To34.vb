@@ -9,7 +9,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
     Friend Sub ERR22(ByVal e As System.Data.DataColumnChangeEventArgs)
         Dim row As DataRow = e.Row
 
-        Dim reportingLimitCode As Decimal
+        Dim reportingLimit As Decimal
         Dim reportingLevelDecimal As Decimal
         Dim decimalValue As Decimal
         Dim isException As Boolean
@@ -51,25 +51,25 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                         Else
                             isException = False
                         End If
-                        If Double.TryParse(analyte_row("action_level").ToString, reportingLimitCode) AndAlso
+                        If Double.TryParse(analyte_row("action_level").ToString, reportingLimit) AndAlso
                             (radList.Contains(row("Analyte_Code"))) AndAlso
-                             (reportingLevelDecimal > reportingLimitCode) AndAlso
+                             (reportingLevelDecimal > reportingLimit) AndAlso
                              (decimalValue < 0.5) AndAlso
-                             (reportingLevelDecimal - reportingLimitCode < 1) AndAlso
+                             (reportingLevelDecimal - reportingLimit < 1) AndAlso
                              Not isException Then
                             RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level"), EddErrors.Type46)
                             RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level"), EddErrors.Type41)
-                        ElseIf Double.TryParse(analyte_row("action_level").ToString, reportingLimitCode) AndAlso
+                        ElseIf Double.TryParse(analyte_row("action_level").ToString, reportingLimit) AndAlso
                                 (radList.Contains(row("Analyte_Code"))) AndAlso
-                                (reportingLevelDecimal > reportingLimitCode) AndAlso Not isException Then
+                                (reportingLevelDecimal > reportingLimit) AndAlso Not isException Then
                             AddError(e.Row, e.Row.Table.Columns("Reporting_Level"), EddErrors.Type41)
                             RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level"), EddErrors.Type46)
-                        ElseIf Double.TryParse(analyte_row("action_level").ToString, reportingLimitCode) AndAlso
-                            isException AndAlso reportingLevelDecimal > reportingLimitCode Then
+                        ElseIf Double.TryParse(analyte_row("action_level").ToString, reportingLimit) AndAlso
+                            isException AndAlso reportingLevelDecimal > reportingLimit Then
                             AddError(e.Row, e.Row.Table.Columns("Reporting_Level"), EddErrors.Type46)
                             RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level"), EddErrors.Type41)
-                        ElseIf Double.TryParse(analyte_row("action_level").ToString, reportingLimitCode) AndAlso
-                               reportingLevelDecimal > reportingLimitCode Then
+                        ElseIf Double.TryParse(analyte_row("action_level").ToString, reportingLimit) AndAlso
+                               reportingLevelDecimal > reportingLimit Then
                             AddError(e.Row, e.Row.Table.Columns("Reporting_Level"), EddErrors.Type46)
                             RemoveError(e.Row, e.Row.Table.Columns("Reporting_Level"), EddErrors.Type41)
                         Else
@@ -370,8 +370,8 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         Dim tblCompositeParent As DataTable = Chems_Rads
         Dim compositeParent_SampleID As String
         Dim myRows() As DataRow
-        Dim myDate2DExact As Date
-        Dim sampleOtherDateD As Date
+        Dim compositeSampleDate As Date
+        Dim otherCompositeSampleDate As Date
         Dim singleNoMatchDate As Boolean
 
         'If Composite_Sample_Date is not null and the dates are properly formatted
@@ -384,8 +384,8 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             myRows = tblCompositeParent.Select("Composite_Parent_Sample_ID='" & compositeParent_SampleID.Replace("'", "''") & "'")
             If myRows.Length > 0 Then
                 For Each myrow As DataRow In myRows
-                    If Date.TryParse(row("Composite_Sample_Date").ToString, myDate2DExact) AndAlso Date.TryParse(myrow("Composite_Sample_Date").ToString, sampleOtherDateD) AndAlso
-                        sampleOtherDateD <> myDate2DExact Then
+                    If Date.TryParse(row("Composite_Sample_Date").ToString, compositeSampleDate) AndAlso Date.TryParse(myrow("Composite_Sample_Date").ToString, otherCompositeSampleDate) AndAlso
+                        otherCompositeSampleDate <> compositeSampleDate Then
                         singleNoMatchDate = True
                     Else
 
@@ -511,16 +511,16 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
 
         Dim row As DataRow = e.Row
         Dim tblCompositeParent As DataTable = Chems_Rads
-        Dim sampleType As String
+        Dim compositeParent_SampleID As String
         Dim myRows() As DataRow
         Dim myrow As DataRow
         Dim sampleTypeMatch As Boolean
 
         If row.Item("Composite_Parent_YN").ToString.Equals("Y") Then
             sampleTypeMatch = False
-            sampleType = row("Composite_Parent_Sample_ID").ToString
+            compositeParent_SampleID = row("Composite_Parent_Sample_ID").ToString
 
-            myRows = tblCompositeParent.Select("Composite_Parent_YN='N' and " & "Composite_Parent_Sample_ID='" & sampleType.Replace("'", "''") & "'")
+            myRows = tblCompositeParent.Select("Composite_Parent_YN='N' and " & "Composite_Parent_Sample_ID='" & compositeParent_SampleID.Replace("'", "''") & "'")
             If myRows.Length > 0 Then
 
                 For Each myrow In myRows

@@ -435,7 +435,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         Dim month_and_day = collectionDate.Substring(5, collectionDate.Length - 5)
         Dim lab_cert_id = afDataRow("lab_elap_certid").ToString
 
-        For Each dt_row As DataRow In mydt.Rows
+        For Each dt_row As DataRow In sampleHistory.Rows
 
             ' Both dates are normalised to yyyy-MM-dd in the invariant culture. Substring(0, 4) is
             ' then the year and Substring(5) is "MM-dd".

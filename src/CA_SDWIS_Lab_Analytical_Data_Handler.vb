@@ -42,7 +42,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
     Private myHash As New Hashtable
 
     Private _isEDP As Boolean
-    Private mydt As DataTable
+    Private sampleHistory As DataTable
 
 
     Private radList As New List(Of String)(New String() {"4004", "4006", "4010", "4020", "4030", "4100", "4102", "4109", "4174", "C080"})
@@ -116,12 +116,12 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         ' are set and err46Analytes and the negative-value lists stay empty.
         If dbTables.Tables.Contains("dt_action_level_parameter") Then
             'Populate the list of Negative Analytes 
-            Dim rvf_negative_analytesDaraRows As DataRow() = dbTables.Tables("dt_action_level_parameter").Select(String.Format("action_level_code='{0}' or action_level_code='{1}'", "CA_NegativeValue_Exception", "CA_Radionuclide_MDA95_Exception"))
+            Dim rvf_negative_analytesDataRows As DataRow() = dbTables.Tables("dt_action_level_parameter").Select(String.Format("action_level_code='{0}' or action_level_code='{1}'", "CA_NegativeValue_Exception", "CA_Radionuclide_MDA95_Exception"))
 
             ' param_code from rows of both action levels goes into myNegativeAnalytes, and the list
             ' may hold duplicates. Methods are split by code, and rows with an empty analytic_method
             ' add no method.
-            For Each analyte_row As DataRow In rvf_negative_analytesDaraRows
+            For Each analyte_row As DataRow In rvf_negative_analytesDataRows
 
                 myNegativeAnalytes.Add(analyte_row("param_code").ToString())
 
@@ -225,8 +225,8 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             Dim dsUnits As New DataSet
             Efd.package.Connection.Fill(dsUnits, "dt_action_level_parameter", New SafeSqlString("select distinct unit from dt_action_level_parameter where action_level_code='CA_Analyte_Result_Unit' and unit is not null order by unit"))
 
-            Dim dsRactivePrecision As New DataSet
-            Efd.package.Connection.Fill(dsRactivePrecision, "dt_sample", New SafeSqlString("select DISTINCT SYS_SAMPLE_CODE, SYS_LOC_CODE from dt_sample order by SYS_SAMPLE_CODE"))
+            Dim dsSamples As New DataSet
+            Efd.package.Connection.Fill(dsSamples, "dt_sample", New SafeSqlString("select DISTINCT SYS_SAMPLE_CODE, SYS_LOC_CODE from dt_sample order by SYS_SAMPLE_CODE"))
 
 
             Dim ds As New DataSet
@@ -238,7 +238,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             Dim count As Integer = _eddFormatDefinition.Package.Connection.Fill(ds, "T", New SafeSqlString(sql))
             ' The left joins keep samples that have no test or result, so those rows carry nulls
             ' in cas_rn_var and the result columns.
-            Me.mydt = ds.Tables("T")
+            Me.sampleHistory = ds.Tables("T")
 
             ' This table is always read from the database here, even when the package supplied the
             ' other reference tables.
