@@ -110,7 +110,6 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler : Inherits EddCustomHa
                 ERR33(e)
                 ERR34(e)
                 ERR08(e)
-                ERR08(e)
                 ERR18(e)
             Case "composite_sample_date"
                 ERR05(e)
@@ -124,7 +123,6 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler : Inherits EddCustomHa
                 ERR28(e)
                 ERR29(e)
                 ERR34(e)
-                ERR08(e)
                 ERR08(e)
                 ERR18(e)
             Case "lab_elap_certid"

@@ -88,7 +88,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
     ''' </summary>
     Private Function LoadCsvFile(streamReader As StreamReader, ByVal edt As EddTable, separator As Char, delimiter As Char, Optional EndOfStream As String = Nothing) As Boolean
         Dim strLine As String = String.Empty
-        Dim i As Integer = Nothing
+        Dim i As Integer
         Dim c As Integer
         Dim dateFormat As String = "MM/dd/yyyy"
         Dim timeFormat As String = "HH:mm"

@@ -159,8 +159,6 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
 
     Public Function GetFileFacilityId(eddRow As Data.DataRow) As Object
         With eddRow
-            Dim s() = Split(.Item("PS_Code").ToString, "_")
-
             ' This variant keys the facility on Water_System rather than on PS_Code.
             Dim facility_code As String = .Item("Water_System")
 

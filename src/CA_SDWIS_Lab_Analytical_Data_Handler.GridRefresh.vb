@@ -78,7 +78,6 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Analyte_Name"))
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Reporting_Level"))
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Radiological_Count_Error"))
-                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Reporting_Level"))
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Reporting_Level_Units"))
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("PS_Code"))
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Collection_Date"))
@@ -161,7 +160,6 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             ' Each listed cell is re-checked first. UpdateRowCells runs last, after the individual
             ' cells.
             Case "lab_sample_id"
-                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Composite_Parent_Sample_ID"))
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Composite_Parent_Sample_ID"))
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Collection_Date"))
                 UpdateRowCells(sender, e, edp)

@@ -287,7 +287,6 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         Dim dRow As DataRow = e.Row
         Dim cert_effective_date As Date
         Dim cert_expire_date As Date
-        Dim ds As New DataSet
         Dim lab_ELAP_CertID As Integer
         ' A Lab_ELAP_CertID that is not an integer, or a missing cert table, clears ERR19. The
         ' integer is placed in the filter unquoted, so the match against certificate_num is

@@ -94,19 +94,16 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         '       Lab_Sample_ID
         '       Other_Sample_ID
 
-        Dim Chars_To_Check As List(Of String)
         Dim x As Integer
         Dim foundInvalidChar As Boolean
 
         Dim row As DataRow = e.Row
 
         Static charsList As List(Of String) = New List(Of String)(New String() {"μ", "á", "é", "í", "ó", "ú", "!", """", "'", "@", "{", "&", "\", "|", "[", "]", "?", "#", "%", ">", "<"})
-        Chars_To_Check = charsList
-
         foundInvalidChar = False
 
-        For x = 0 To Chars_To_Check.Count - 1
-            If row.Item(columnName).ToString.ToLowerInvariant.Contains(Chars_To_Check(x)) Then
+        For x = 0 To charsList.Count - 1
+            If row.Item(columnName).ToString.ToLowerInvariant.Contains(charsList(x)) Then
                 foundInvalidChar = True
             End If
         Next x
@@ -280,12 +277,10 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
         Dim parentDatasetID As String
         Dim tmpString() As String
         Dim myID As String
-        Dim isMatching As Boolean
 
         If row.Item("Composite_YN").ToString.Equals("Y") Then
             myRows = tblCompositeParent.Select("Composite_YN='Y'")
             compositeParent_Dataset_ID = System.DBNull.Value
-            isMatching = False
 
             ' get the dataset id of the parent sample for this composite record
             If myRows.Length > 0 Then

@@ -235,7 +235,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
                 "left join dt_result dtr on dtr.test_id = dtt.test_id and dtr.facility_id = dtt.facility_id" & vbCrLf &
                 "left join rt_analyte rta on rta.cas_rn = dtr.cas_rn " & vbCrLf &
                 "left join rt_analyte_var rtv on rtv.cas_rn = rta.cas_rn")
-            Dim count As Integer = _eddFormatDefinition.Package.Connection.Fill(ds, "T", New SafeSqlString(sql))
+            _eddFormatDefinition.Package.Connection.Fill(ds, "T", New SafeSqlString(sql))
             ' The left joins keep samples that have no test or result, so those rows carry nulls
             ' in cas_rn_var and the result columns.
             Me.sampleHistory = ds.Tables("T")
@@ -251,8 +251,7 @@ Partial Public Class CA_SDWIS_Lab_Analytical_Data_Handler
             ' clientCode stays -9999 when the user has no st_user row or client_code does not
             ' parse as an integer.
             If dsEquisFacility.Tables("st_user").Rows.Count > 0 Then
-                If Integer.TryParse(dsEquisFacility.Tables("st_user").Rows(0)("client_code").ToString(), clientCode) Then
-                End If
+                Integer.TryParse(dsEquisFacility.Tables("st_user").Rows(0)("client_code").ToString(), clientCode)
             End If
 
 
