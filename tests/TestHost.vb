@@ -40,7 +40,7 @@ Public Module TestHost
         Return table
     End Function
 
-    ''' <summary>Steps 1 to 3: the format, the reference values, the handler.</summary>
+    ''' <summary>The format, the reference values and the handler, joined in the host's order.</summary>
     Public Function NewHandler(ByRef efd As EddFormatDefinition, Optional ByVal package As EddPackage = Nothing) As CA_SDWIS_Lab_Analytical_Data_Handler
         efd = New EddFormatDefinition(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CA_SDWIS_Lab_Analytical_Data.xsd"))
         efd.package = If(package, NewPackage())
@@ -77,7 +77,7 @@ Public Module TestHost
         Return String.Join(Environment.NewLine, lines)
     End Function
 
-    ''' <summary>Step 4: rows added between InitializeLoad and FinalizeLoad.</summary>
+    ''' <summary>Rows added between InitializeLoad and FinalizeLoad, as the host's readers add them.</summary>
     Public Function Load(ByVal table As EddTable, ParamArray rows As String()()) As DataRow()
         table.InitializeLoad()
         Dim added As New List(Of DataRow)
